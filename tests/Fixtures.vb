@@ -1,0 +1,51 @@
+Imports Autodesk.AutoCAD.ApplicationServices
+Imports BrimeBex
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+' Shared set-up of the tests: drawings written for a test, a fresh state behind the licence check,
+' and a way to answer a modal window.
+Public Module Fixtures
+    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "attedit-tests")
+
+    ''' <summary>Writes a stand-in drawing with the given blocks and model-space entities.</summary>
+    Public Function MakeDrawing(name As String, blocks As String, model As String, Optional layers As String = "") As String
+        Directory.CreateDirectory(folder)
+        Dim file As String = Path.Combine(folder, name & ".dwg")
+        IO.File.WriteAllText(file, "<Drawing version=""AC1027""><Layer name=""0""/>" & layers &
+            "<Block name=""*Model_Space"" layout=""Model"" tab=""0"">" & model & "</Block>" & blocks & "</Drawing>")
+        Return file
+    End Function
+
+    ''' <summary>Starts behind the licence check, as the tests may, with no drawing loaded or open.</summary>
+    Public Sub Reset()
+        dgvAttributesSpreadsheet._activated = True
+        DwgData.Clear()
+        For Each doc As Document In Application.DocumentManager.Cast(Of Document)().ToList()
+            doc.CloseAndDiscard()
+        Next
+    End Sub
+
+    Public Function NewSheet(Optional form As Form = Nothing) As dgvAttributesSpreadsheet
+        Dim grid As New DataGridView()
+        If form IsNot Nothing Then form.Controls.Add(grid)
+        Return New dgvAttributesSpreadsheet(grid, New ProgressBar(), New Button())
+    End Function
+
+    ''' <summary>Runs answer on the next modal window that opens while action runs.</summary>
+    Public Sub Answering(answer As Action(Of Form), action As Action)
+        Dim timer As New Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   Dim modal = System.Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Modal)
+                                   If modal Is Nothing Then Return
+                                   timer.Stop()
+                                   answer(modal)
+                               End Sub
+        timer.Start()
+        Try
+            action()
+        Finally
+            timer.Stop()
+        End Try
+    End Sub
+End Module
