@@ -239,6 +239,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
     ''' that saved widths do not treat them as hidden by the user.
     ''' </summary>
     Public Sub FilterNAColumns()
+        If m_lstHideColumns IsNot Nothing Then m_lstHideColumns.ForEach(Sub(c) c.Visible = True)
         Dim filteredColumnIDs As List(Of DataGridViewColumn) = Me.FilteredColumns(True)
         m_lstHideColumns = New List(Of DataGridViewColumn)
         If filteredColumnIDs Is Nothing OrElse filteredColumnIDs.Count = 0 Then Return

@@ -68,9 +68,6 @@ Public Structure ObjectId
     Public Shared Operator <>(a As ObjectId, b As ObjectId) As Boolean
         Return a.Obj IsNot b.Obj
     End Operator
-    Public Overrides Function ToString() As String
-        Return "(" & If(Obj Is Nothing, "0", Obj.Handle.ToString) & ")"
-    End Function
 End Structure
 
 ''' <summary>One instance per object, so = and &lt;&gt; compare identity.</summary>

@@ -166,8 +166,7 @@ Partial Public Class Database
 
     Private Shared Function WriteText(x As XElement, t As DBText) As XElement
         x.SetAttributeValue("text", t.holder.Contents)
-        Dim code = t.holder.getMTextWithFieldCodes()
-        If code.Contains("%<") Then x.SetAttributeValue("field", code)
+        If t.holder.fieldObj IsNot Nothing AndAlso t.holder.fieldObj.code.Contains("%<") Then x.SetAttributeValue("field", t.holder.fieldObj.code)
         If t.isMText Then x.SetAttributeValue("mtext", "true")
         WritePoint(x, t.Position)
         Return x

@@ -218,12 +218,11 @@ Public Class AttributeReference
             Return isMText
         End Get
     End Property
-    ''' <summary>Get returns a copy; set stores a copy.</summary>
+    ''' <summary>Get returns the attribute's own MText; set stores a copy.</summary>
     Public Property MTextAttribute As MText
         Get
-            Dim m = holder.Copy()
-            m.Location = Position
-            Return m
+            holder.Location = Position
+            Return holder
         End Get
         Set(value As MText)
             holder = value.Copy()
