@@ -177,7 +177,7 @@ Public Class ResourceStrings
         Return vbLf
     End Function
     Public Shared Function MTextLineBreak() As String
-        Return "\P"
+        Return "\N"
     End Function
 
     ' Load
