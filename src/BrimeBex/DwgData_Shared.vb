@@ -96,6 +96,7 @@ Partial Public Class DwgData
                             ' catch leaves that attribute as it was and moves on.
                             Try
                                 Dim cell As DataGridViewCell = matchingrow.Cells(attData.TagFull())
+                                If cell.Tag Is Nothing Then Continue For
                                 Dim column As DataGridViewColumn = dgv.DataGridView.Columns(cell.ColumnIndex)
                                 ' In visible-only mode an attribute under a hidden column gets
                                 ' SetValue(Nothing, Nothing) instead of the cell value.
