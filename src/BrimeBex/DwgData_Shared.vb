@@ -993,7 +993,7 @@ Partial Public Class DwgData
 
 
                                         For Each attributeId As ObjectId In blockReference.AttributeCollection
-
+                                            If attributeId.IsErased Then Continue For
                                             Dim attributeReference As AttributeReference = TryCast(tx.GetObject(attributeId, OpenMode.ForWrite), AttributeReference)
                                             If (attributeReference = Nothing) Then
 
