@@ -944,7 +944,7 @@ Partial Public Class DwgData
                         If Not blockReference.AttributeCollection Is Nothing Then
                             If (blockReference.AttributeCollection.Count > 0) Then
                                 For Each attributeId As ObjectId In blockReference.AttributeCollection
-
+                                    If attributeId.IsErased Then Continue For
                                     Dim attributeReference As AttributeReference = TryCast(tx.GetObject(attributeId, OpenMode.ForWrite), AttributeReference)
                                     If (attributeReference = Nothing) Then
                                         Continue For
