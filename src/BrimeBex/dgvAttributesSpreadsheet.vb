@@ -389,7 +389,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
             If listDwgs.Count > 0 Then
                 Remove(listDwgs, False)
                 Call EndUndoList()
-                Load(Me.mWildCards, listDwgs, False, False, quickScan, True, mLeaderAll, False)
+                Load(Me.mWildCards, listDwgs, True, False, quickScan, True, mLeaderAll, False)
             End If
         Else
             For Each dwgPath As String In DwgData.DwgDataCollection.Keys
