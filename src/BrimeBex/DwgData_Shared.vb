@@ -96,6 +96,7 @@ Partial Public Class DwgData
                             ' catch leaves that attribute as it was and moves on.
                             Try
                                 Dim cell As DataGridViewCell = matchingrow.Cells(attData.TagFull())
+                                If cell.Tag Is Nothing Then Continue For
                                 Dim column As DataGridViewColumn = dgv.DataGridView.Columns(cell.ColumnIndex)
                                 ' In visible-only mode an attribute under a hidden column gets
                                 ' SetValue(Nothing, Nothing) instead of the cell value.
@@ -943,7 +944,7 @@ Partial Public Class DwgData
                         If Not blockReference.AttributeCollection Is Nothing Then
                             If (blockReference.AttributeCollection.Count > 0) Then
                                 For Each attributeId As ObjectId In blockReference.AttributeCollection
-
+                                    If attributeId.IsErased Then Continue For
                                     Dim attributeReference As AttributeReference = TryCast(tx.GetObject(attributeId, OpenMode.ForWrite), AttributeReference)
                                     If (attributeReference = Nothing) Then
                                         Continue For
@@ -992,7 +993,7 @@ Partial Public Class DwgData
 
 
                                         For Each attributeId As ObjectId In blockReference.AttributeCollection
-
+                                            If attributeId.IsErased Then Continue For
                                             Dim attributeReference As AttributeReference = TryCast(tx.GetObject(attributeId, OpenMode.ForWrite), AttributeReference)
                                             If (attributeReference = Nothing) Then
 
