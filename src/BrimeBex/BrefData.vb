@@ -235,8 +235,8 @@ Public Class BrefData
 
         Position = abref.BlockReference.Position
 
+        Init(abref.BlockReference, tranx)
         If attDatas.Count > 0 OrElse attDatasSynced.Count > 0 Then
-            Init(abref.BlockReference, tranx)
 
             ' Synced entries whose pre-sync counterpart has fields take that value as their base,
             ' so the value read before sync is kept.
