@@ -1414,7 +1414,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
         Dim cols As New List(Of DataGridViewColumn)
         rows = SelectedRows(cols)
         For Each col As DataGridViewColumn In cols
-            If Not col.HeaderText.StartsWith(ResourceStrings.WildcardAll()) Then
+            If Not col.Name.StartsWith(ResourceStrings.WildcardAll()) Then
                 col.Visible = False
             Else
                 RaiseEvent Log(ResourceStrings.ConstColumnNotHidable(), True)
