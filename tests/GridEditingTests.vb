@@ -150,11 +150,11 @@ Public Class GridEditingTests
                                      box.Text = "A" & vbCrLf & "%<\AcVar Filename>%" & vbLf & "B"
                                      f.AcceptButton.PerformClick()
                                  End Sub)
-        Assert.Equal("%< AcVar Filename>%", code)
+        Assert.Equal("%<\AcVar Filename>%", code)
         Assert.Equal(280, dlg.Height)
         Assert.Contains(ResourceStrings.BJ(), Labels(dlg))
         Dim ad = CType(file.Tag, AttData)
-        Assert.Equal("A\P%<\AcVar Filename>%\PB", ad.editedmtextcode)
+        Assert.Equal("A\N%<\AcVar Filename>%\NB", ad.editedmtextcode)
         Assert.Equal(ad.Evaluate(ad.editedmtextcode), file.Value)
         dlg = EditWith(desc, Sub(f)
                                  f.Controls.OfType(Of RichTextBox).Single().Text = "changed"

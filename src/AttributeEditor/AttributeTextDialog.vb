@@ -14,10 +14,10 @@ Class AttributeTextDialog
     Public Function ShowEditor(textString As String, att As BrimeBex.AttData, callingForm As Form) As DialogResult
         Me.att = att
 
-        Dim displayedDescription As String = BrimeBex.AcadAttributeCommons.SanitizeEscapeSequences(textString)
+        ' The code is shown as it is, so that OK gives back its fields and format codes.
+        Dim displayedDescription As String = textString
 
-        ' Shows the sanitized text with the H() string replaced by g(); GetText does not reverse
-        ' this.
+        ' Shows the text with the H() string replaced by g(); GetText does not reverse this.
         RichTextBox1.Text = displayedDescription.Replace(ResourceStrings.H(), ResourceStrings.g())
 
         ' Height snaps to a size limit: 280 for single-line, 430 for multiline.
@@ -32,7 +32,6 @@ Class AttributeTextDialog
         ' attributes.
         RichTextBox1.AcceptsTab = att.isMultilines
 
-        ' Detection runs on the raw textString, not on the sanitized display text.
         Dim fields As Boolean = BrimeBex.AcadAttributeCommons.TextStringHasFields(textString)
         Dim formats As Boolean = BrimeBex.AcadAttributeCommons.TextStringHasFormat(textString)
         If fields And formats Then
