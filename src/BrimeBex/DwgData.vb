@@ -94,8 +94,9 @@ Partial Public Class DwgData
                             AndAlso Not Me.BdefDataCollection.ContainsKey(btr.Name) Then
 
                         ' Option Compare Text makes Like ignore case, so "DOOR*" matches "Door_01"
-                        ' with or without ToUpper; only the pattern is trimmed.
-                        Dim match As Boolean = btr.Name.ToUpper Like wcbname.Trim
+                        ' with or without ToUpper; only the pattern is trimmed. Every block is added
+                        ' on the first pattern's pass, so it is matched against all the patterns here.
+                        Dim match As Boolean = wcbnames.Any(Function(w) btr.Name.ToUpper Like w.Trim)
 
                         aBtr = btr
 
