@@ -24,7 +24,12 @@ Module Program
         AddHandler apply.Click, Sub() sheet.Apply()
         dgvAttributesSpreadsheet.EditPositions = True
         dgvAttributesSpreadsheet.EditDynProps = True
-        sheet.Load("*", drawings)
+        ' Without the licence the component has no columns and Load stops with an error: the grid stays empty.
+        Try
+            sheet.Load("*", drawings)
+        Catch ex As Exception
+            Console.WriteLine(ex.Message)
+        End Try
         Application.Run(form)
     End Sub
 End Module
