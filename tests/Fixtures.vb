@@ -17,9 +17,17 @@ Public Module Fixtures
         Return file
     End Function
 
-    ''' <summary>Starts behind the licence check, as the tests may, with no drawing loaded or open.</summary>
-    Public Sub Reset()
+    ''' <summary>
+    ''' Starts behind the licence check, as the tests may, with no drawing loaded or open and the
+    ''' shared settings of the grids at their defaults; edit shows the position and dynamic columns.
+    ''' </summary>
+    Public Sub Reset(Optional edit As Boolean = True)
         dgvAttributesSpreadsheet._activated = True
+        dgvAttributesSpreadsheet.columnWidths = ResourceStrings.Blank()
+        dgvAttributesSpreadsheet.Imperial = False
+        dgvAttributesSpreadsheet.Precision = ResourceStrings.DefaultPrecision()
+        dgvAttributesSpreadsheet.EditPositions = edit
+        dgvAttributesSpreadsheet.EditDynProps = edit
         DwgData.Clear()
         For Each doc As Document In Application.DocumentManager.Cast(Of Document)().ToList()
             doc.CloseAndDiscard()

@@ -13,7 +13,6 @@ Public Class GridEditingTests
     ' property with allowed values) and a WIN reference whose only column is W.
     Private Function Start(name As String) As DataGridView
         Reset()
-        Defaults(True)
         Dim blocks = <x>
                          <Block name="DOOR"><AttDef handle="30" tag="NO" prompt="Number" text="0"/></Block>
                          <Block name="WIN"><AttDef handle="40" tag="W" prompt="Width" text=""/></Block>
@@ -45,15 +44,7 @@ Public Class GridEditingTests
     Public Sub Dispose() Implements IDisposable.Dispose
         sheet?.Dispose()
         form.Dispose()
-        Defaults(False)
-    End Sub
-
-    Private Shared Sub Defaults(edit As Boolean)
-        dgvAttributesSpreadsheet.columnWidths = ""
-        dgvAttributesSpreadsheet.Imperial = False
-        dgvAttributesSpreadsheet.Precision = ResourceStrings.DefaultPrecision()
-        dgvAttributesSpreadsheet.EditPositions = edit
-        dgvAttributesSpreadsheet.EditDynProps = edit
+        Reset(False)
     End Sub
 
     Private Function Row(handle As String) As DataGridViewRow

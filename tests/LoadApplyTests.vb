@@ -21,13 +21,8 @@ Public Class LoadApplyTests
 
     ''' <summary>Loads the drawings with another drawing active, as the caller's window does.</summary>
     Private Function Loaded(wcard As String, dwgs As String(), Optional edit As Boolean = True, Optional active As String = Nothing) As dgvAttributesSpreadsheet
-        Reset()
+        Reset(edit)
         Application.DocumentManager.Open(If(active, MakeDrawing("active", "", "")))
-        dgvAttributesSpreadsheet.columnWidths = ResourceStrings.Blank()
-        dgvAttributesSpreadsheet.EditPositions = edit
-        dgvAttributesSpreadsheet.EditDynProps = edit
-        dgvAttributesSpreadsheet.Imperial = False
-        dgvAttributesSpreadsheet.Precision = ResourceStrings.DefaultPrecision()
         Dim sheet = NewSheet()
         AddHandler sheet.Log, Sub(t, c) log.Add(t)
         AddHandler sheet.LogSumOnDrawing, Sub(p, m) sums.Add(Path.GetFileName(p) & ": " & m)
@@ -37,7 +32,7 @@ Public Class LoadApplyTests
 
     ' Widths are shared by all grids: a column hidden here is not left hidden for the next test.
     Public Sub Dispose() Implements IDisposable.Dispose
-        dgvAttributesSpreadsheet.columnWidths = ResourceStrings.Blank()
+        Reset()
     End Sub
 
     Private Shared Function Row(sheet As dgvAttributesSpreadsheet, dwg As String, handle As String) As DataGridViewRow

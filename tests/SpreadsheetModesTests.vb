@@ -24,8 +24,6 @@ Public Class SpreadsheetModesTests
     Private Function Started(Optional active As String = Nothing) As dgvAttributesSpreadsheet
         Reset()
         If active IsNot Nothing Then Application.DocumentManager.Open(active)
-        dgvAttributesSpreadsheet.EditPositions = True
-        dgvAttributesSpreadsheet.EditDynProps = True
         Dim sheet = NewSheet()
         AddHandler sheet.Log, Sub(t, c) log.Add(t)
         Return sheet
