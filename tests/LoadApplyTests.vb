@@ -47,7 +47,7 @@ Public Class LoadApplyTests
     <Theory, InlineData(True), InlineData(False)>
     Public Sub LoadShowsARowPerReferenceAndAppendKeepsTheOtherDrawings(edit As Boolean)
         Dim a = MakeDrawing("load-a", DoorDef, Door100 & Door110)
-        Dim b = MakeDrawing("load-b", DoorDef, Door110)
+        Dim b = MakeDrawing("load-b", DoorDef & "<Block name=""POST""/>", Door110 & "<Insert handle=""120"" block=""POST""/>")
         Dim sheet = Loaded("*", {a}, edit)
         Dim grid = sheet.DataGridView
         Assert.Equal(3, grid.Rows.Count)
@@ -63,9 +63,10 @@ Public Class LoadApplyTests
         Assert.Equal(edit, grid.Columns("~*WIDTH").Visible)
 
         sheet.Load("*", New List(Of String) From {b})
-        Assert.Equal(4, grid.Rows.Count)
+        Assert.Equal(5, grid.Rows.Count)
         Assert.NotNull(Row(sheet, a, "100"))
         Assert.NotNull(Row(sheet, b, "110"))
+        Assert.Equal("Layout (Model)", Row(sheet, b, "120").Cells("Layout").Value)
     End Sub
 
     <Theory, InlineData("<Sheet/>", "not loaded"), InlineData(Nothing, "file not found")>
