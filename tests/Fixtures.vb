@@ -40,14 +40,14 @@ Public Module Fixtures
         Return New dgvAttributesSpreadsheet(grid, New ProgressBar(), New Button())
     End Function
 
-    ''' <summary>Runs answer on the next modal window that opens while action runs.</summary>
-    Public Sub Answering(answer As Action(Of Form), action As Action)
+    ''' <summary>Runs answer on each modal window that opens while action runs; returns how many did.</summary>
+    Public Function Answering(answer As Action(Of Form), action As Action) As Integer
+        Dim seen As New HashSet(Of Form)
         Dim timer As New Timer With {.Interval = 50}
         AddHandler timer.Tick, Sub()
-                                   Dim modal = System.Windows.Forms.Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Modal)
-                                   If modal Is Nothing Then Return
-                                   timer.Stop()
-                                   answer(modal)
+                                   For Each f In System.Windows.Forms.Application.OpenForms.Cast(Of Form)().Where(Function(m) m.Modal AndAlso seen.Add(m)).ToList()
+                                       answer(f)
+                                   Next
                                End Sub
         timer.Start()
         Try
@@ -55,5 +55,6 @@ Public Module Fixtures
         Finally
             timer.Stop()
         End Try
-    End Sub
+        Return seen.Count
+    End Function
 End Module

@@ -50,24 +50,6 @@ Public Class SpreadsheetModesTests
         Return String.Join(";", XDocument.Load(dwg).Descendants().Single(Function(e) e.@handle = handle).<Attribute>.Select(Function(e) e.@tag & "=" & e.@text))
     End Function
 
-    ''' <summary>Closes every modal window that opens while action runs; returns how many did.</summary>
-    Private Shared Function Answered(action As Action) As Integer
-        Dim seen As New HashSet(Of Form)
-        Dim timer As New Timer With {.Interval = 50}
-        AddHandler timer.Tick, Sub()
-                                   For Each f In System.Windows.Forms.Application.OpenForms.Cast(Of Form)().Where(Function(m) m.Modal AndAlso seen.Add(m)).ToList()
-                                       f.Close()
-                                   Next
-                               End Sub
-        timer.Start()
-        Try
-            action()
-        Finally
-            timer.Stop()
-        End Try
-        Return seen.Count
-    End Function
-
     <Fact>
     Public Sub AttsyncShowsTheSyncedListsAndApplySyncsEveryReference()
         Dim a = MakeDrawing("sync-a", DoorDef, Door100 & Door110)
@@ -260,7 +242,7 @@ Public Class SpreadsheetModesTests
             ({"110", "", "other.dwg", "", "DOOR", "x", "x", "N/A", "N/A", "N/A"}),
             ({"210", "", b, "", "[MLeader] TAG", "N/A", "N/A", "x", "N/A", "N/A"})}.Select(Function(r) r.ToList()).ToList()
         ' One window tells that import-gone.dwg could not be opened, the other is the report.
-        Assert.Equal(2, Answered(Sub() sheet.ImportData({a, b, gone}.ToList(), rows, headers)))
+        Assert.Equal(2, Answering(Sub(f) f.Close(), Sub() sheet.ImportData({a, b, gone}.ToList(), rows, headers)))
         Assert.Equal({"D2 imp", "second"}, {"NO", "DESC"}.Select(Function(c) CStr(Row(sheet, a, "110").Cells(c).Value)))
         Assert.True(Lit(Row(sheet, a, "110").Cells("NO")))
         Assert.Equal("7", Row(sheet, a, "110").Cells("~#POSITION X").Value)
