@@ -52,10 +52,8 @@ Public Class Commons1
 End Class
 
 Public Class Commons2
-    Private Shared _activated As Boolean
-
     Public Shared Sub Activate(pass As String)
-        If pass = ResourceStrings.ActivationKey() Then _activated = True
+        Commons1.Activate(pass)
     End Sub
 
     ''' <summary>
