@@ -181,7 +181,10 @@ Public Class LoadApplyTests
     Public Sub AnswersWhatTheCallerAsks()
         Dim a = MakeDrawing("query", DoorDef & "<Block name=""WINDOW""><AttDef handle=""40"" tag=""W"" text=""""/></Block>",
                             Door100 & Door110 & "<Insert handle=""120"" block=""WINDOW""><Attribute handle=""121"" tag=""W"" text=""w""/></Insert>")
-        Dim sheet = Loaded("door", {a})
+        Dim bad = Path.Combine(Path.GetDirectoryName(a), "query-bad.dwg")
+        File.WriteAllText(bad, "<Sheet/>")
+        Dim sheet As dgvAttributesSpreadsheet = Nothing
+        Answering(Sub(f) f.Close(), Sub() sheet = Loaded("door", {a, bad}))
         Dim r = Row(sheet, a, "100")
         Assert.Equal("door", sheet.WildCards)
         Assert.Equal({"DOOR"}, sheet.BlockNames())

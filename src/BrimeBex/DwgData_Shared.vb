@@ -1300,6 +1300,7 @@ Partial Public Class DwgData
         ' Names are upper-cased, so the same block in several drawings is listed once.
         AllMatchedBdefNames = New List(Of String)
         For Each iDwgdata As DwgData In DwgDataCollection.Values
+            If iDwgdata.errorOpen Then Continue For
             For Each kvp As KeyValuePair(Of String, BdefData) In iDwgdata.BdefDataCollection
                 If Not kvp.Value.matched OrElse kvp.Value.BlockName.Substring(0, 1) = cs_DwgData.defaultBlock_char Then
                     Continue For
