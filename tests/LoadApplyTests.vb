@@ -84,6 +84,7 @@ Public Class LoadApplyTests
         Assert.Equal(AcadAttributeCommons.MessageBoxTitle, caption)
         Assert.Contains(log, Function(t) t.StartsWith(ResourceStrings.ErrorOpeningDwg() & bad))
         Assert.Contains("open-bad.dwg: " & summary, sums)
+        Assert.Equal(0, DwgData.DwgDataCollection(bad).BdefCount())
         Assert.NotNull(Row(sheet, good, "110"))
     End Sub
 

@@ -71,12 +71,13 @@ Public Class SpreadsheetModesTests
 
     <Theory, InlineData(True), InlineData(False)>
     Public Sub ApplyFixesEditedReferencesHoldingErasedAttributesAndSyncsNothingWithoutTheMode(fixBlocks As Boolean)
-        Dim a = MakeDrawing("fix", DoorDef, Door100)
+        ' The reference sits on a locked layer: the fix-up after Apply opens it all the same.
+        Dim a = MakeDrawing("fix", DoorDef, Door100.Replace("""DOOR""", """DOOR"" layer=""LOCKED"""), "<Layer name=""LOCKED"" locked=""true""/>")
         Dim sheet = Started(a)
         sheet.Load("DOOR", {a}.ToList())
         Dim db = Application.DocumentManager.MdiActiveDocument.Database
         Using tx = db.TransactionManager.StartTransaction()
-            tx.GetObject(db.GetObjectId(False, New Handle(&H102), 0), OpenMode.ForWrite).Erase()
+            tx.GetObject(db.GetObjectId(False, New Handle(&H102), 0), OpenMode.ForWrite, False, True).Erase()
             tx.Commit()
         End Using
         Row(sheet, a, "100").Cells("NO").Value = "D1 new"

@@ -165,6 +165,7 @@ Public Class AcadAttributeCommons
             ''the drawing and a block table definition>
         Catch
             HostApplicationServices.WorkingDatabase = db
+            unlocker.Restore()
             Exit Sub
         End Try
         Dim atts As AttributeCollection = bref.AttributeCollection
@@ -307,17 +308,18 @@ Public Class AcadAttributeCommons
                         Dim mtextattref As MText = newattref.MTextAttribute
                         mtextattref.Location = newattref.Position
                         mtextattref.Annotative = AnnotativeStates.False
-                        newattref.MTextAttribute = mtextattref
                         mtextattref.ForceAnnoAllVisible = True
                         For Each scale As AnnotationScale In contextColl
-                            If bref.HasContext(scale) Then newattref.MTextAttribute.AddContext(scale)
+                            If bref.HasContext(scale) Then mtextattref.AddContext(scale)
                         Next
+                        newattref.MTextAttribute = mtextattref
                         newattref.UpdateMTextAttribute()
                     End If
                 End If
             Catch ex As System.Exception
                 ' A failure on one definition is reported and the loop goes on with the next. The
                 ' inner Try keeps a failing message write from stopping the sync.
+                If unfreeze Then definition.Annotative = AnnotativeStates.False
                 Try
                     Commons1.ThisEditor.WriteMessage(System.Environment.NewLine & "Adding new reference to existing block resulted in the following error: " & ex.Message)
                 Catch
@@ -368,6 +370,7 @@ Public Class AcadAttributeCommons
                     textstring = attref.getTextWithFieldCodes
                     textcodestrings.Add(textstring)
                 End If
+                attref.Dispose()
 
             Next
         End If

@@ -298,8 +298,9 @@ Public Class AttData
         mValue = textstring
         mtextCode = textcodestring
 
-        hasFields = AcadAttributeCommons.TextStringHasFormat(mtextCode)
-        If Not hasFields Then mtextCode = Nothing
+        hasFields = AcadAttributeCommons.TextStringHasFields(mtextCode)
+        hasformat = AcadAttributeCommons.TextStringHasFormat(mtextCode)
+        If Not hasFields AndAlso Not hasformat Then mtextCode = Nothing
 
         editedmtextcode = mtextCode
         ' The definition's handle is non-zero, so a leader attribute is not treated as a position

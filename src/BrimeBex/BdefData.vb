@@ -65,8 +65,9 @@ Public Class BdefData
         Dim tranx = mDwg.Transaction
         Dim lockDoc As Autodesk.AutoCAD.ApplicationServices.DocumentLock = Nothing
         ' The lock is taken only when the drawing has an open document, and it is released after
-        ' sorting.
+        ' sorting, or when the loop fails.
         If mDwg.Document <> Nothing Then lockDoc = mDwg.Document.LockDocument
+        Try
         Dim blocks As BlockTable = mDwg.Blocks(OpenMode.ForWrite)
         Dim BlockDef As BlockTableRecord = tranx.GetObject(blocks(BlockName), OpenMode.ForRead)
         Dim ss_Bref_ObjIds As ObjectIdCollection
@@ -119,7 +120,7 @@ Public Class BdefData
                         Continue For
                     Else
                         parent.LogMessage("More than 10 block references: " & BlockName)
-                        parent.LogMessage(ss_Bref_ObjIds.Count.ToString & " object(s) ignored")
+                        parent.LogMessage((ss_Bref_ObjIds.Count - 9).ToString & " object(s) ignored")
                         parent.LogMessage("Numbers of object msg is limited to 10.")
                         Exit For
                     End If
@@ -133,7 +134,9 @@ Public Class BdefData
 
         ' Sorts by layout tab order, with -1 (not on a layout) last.
         BrefDatas.Sort(New AttributeEditor.BrefLayoutComparer)
+        Finally
         If lockDoc IsNot Nothing Then lockDoc.Dispose()
+        End Try
 
     End Sub
 

@@ -936,7 +936,7 @@ Partial Public Class DwgData
             Using tx As Transaction = bDatabase.TransactionManager.StartOpenCloseTransaction()
                 Dim changedBlockIdCollection As New ObjectIdCollection()
                 For Each blockId As ObjectId In blockIds
-                    Dim obj As DBObject = tx.GetObject(blockId, OpenMode.ForWrite)
+                    Dim obj As DBObject = tx.GetObject(blockId, OpenMode.ForWrite, False, True)
                     If TypeOf obj Is BlockReference Then
                         Dim blockAttributeInfo As New BlockInfo
                         blockAttributeInfo.BlockId = blockId
@@ -945,7 +945,7 @@ Partial Public Class DwgData
                             If (blockReference.AttributeCollection.Count > 0) Then
                                 For Each attributeId As ObjectId In blockReference.AttributeCollection
                                     If attributeId.IsErased Then Continue For
-                                    Dim attributeReference As AttributeReference = TryCast(tx.GetObject(attributeId, OpenMode.ForWrite), AttributeReference)
+                                    Dim attributeReference As AttributeReference = TryCast(tx.GetObject(attributeId, OpenMode.ForWrite, False, True), AttributeReference)
                                     If (attributeReference = Nothing) Then
                                         Continue For
                                     End If
@@ -980,7 +980,7 @@ Partial Public Class DwgData
                 For Each blockId As ObjectId In blockIds
                     Dim blockTableRecord As BlockTableRecord = tx.GetObject(blockId, OpenMode.ForWrite)
                     For Each id As ObjectId In blockTableRecord
-                        Dim obj As DBObject = tx.GetObject(id, OpenMode.ForWrite)
+                        Dim obj As DBObject = tx.GetObject(id, OpenMode.ForWrite, False, True)
                         If TypeOf obj Is BlockReference Then
                             Dim blockAttributeInfo As New BlockInfo
                             blockAttributeInfo.BlockId = id
@@ -994,7 +994,7 @@ Partial Public Class DwgData
 
                                         For Each attributeId As ObjectId In blockReference.AttributeCollection
                                             If attributeId.IsErased Then Continue For
-                                            Dim attributeReference As AttributeReference = TryCast(tx.GetObject(attributeId, OpenMode.ForWrite), AttributeReference)
+                                            Dim attributeReference As AttributeReference = TryCast(tx.GetObject(attributeId, OpenMode.ForWrite, False, True), AttributeReference)
                                             If (attributeReference = Nothing) Then
 
                                                 Continue For
@@ -1064,13 +1064,13 @@ Partial Public Class DwgData
         Try
             Using tx As Transaction = bDatabase.TransactionManager.StartTransaction()
                 For Each blockInfo As BlockInfo In blockInfos
-                    Dim blockReference As BlockReference = tx.GetObject(blockInfo.BlockId, OpenMode.ForWrite)
+                    Dim blockReference As BlockReference = tx.GetObject(blockInfo.BlockId, OpenMode.ForWrite, False, True)
                     If blockInfo.Attributes.Count > 0 Then
                         For Each id As ObjectId In blockReference.AttributeCollection
                             If id.IsErased Then
                                 Continue For
                             End If
-                            Dim attributeReference As AttributeReference = TryCast(tx.GetObject(id, OpenMode.ForWrite), AttributeReference)
+                            Dim attributeReference As AttributeReference = TryCast(tx.GetObject(id, OpenMode.ForWrite, False, True), AttributeReference)
                             If attributeReference = Nothing Then
 
                                 Continue For
@@ -1231,6 +1231,7 @@ Partial Public Class DwgData
                 AcadAttributeCommons.SetTextForAttribute(attRef, attDataMuje.Value, tx, True)
 
                 mleaderForStyling.SetBlockAttribute(attDef.ObjectId, attRef)
+                attRef.Dispose()
 
                 ' Marked applied only after SetBlockAttribute has written the value into the
                 ' leader.
@@ -1248,6 +1249,7 @@ Partial Public Class DwgData
     'Return the total number of blocks existing in the drawing
     Public Function BdefCount() As Integer
         ' Names starting with defaultBlock_char are not counted.
+        If errorOpen Then Return 0
         Dim count As Integer = 0
 
         For Each bdefdata As BdefData In BdefDataCollection.Values

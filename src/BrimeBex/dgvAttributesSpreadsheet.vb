@@ -866,7 +866,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
 
             End If
 
-            If Not DwgData.DwgDataCollection.ContainsKey(dwgpath) Then Exit For
+            If Not DwgData.DwgDataCollection.ContainsKey(dwgpath) Then Continue For
             Dim dd As DwgData = DwgData.DwgDataCollection.Item(dwgpath)
             ' mRows is rebuilt here; RemoveIndividual later uses it to find and remove exactly
             ' this drawing's rows.

@@ -167,15 +167,19 @@ Public Class Transaction
         Return GetObject(id, mode, False)
     End Function
     Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean) As DBObject
+        Return GetObject(id, mode, openErased, False)
+    End Function
+    ''' <summary>forceOpenOnLockedLayer opens an entity on a locked layer for write all the same.</summary>
+    Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean, forceOpenOnLockedLayer As Boolean) As DBObject
         Dim o As DBObject = id.Obj
         If o Is Nothing Then Throw New ArgumentException("eNullObjectId")
         If o.erased AndAlso Not openErased Then Throw New InvalidOperationException("eWasErased")
         o.opener = Me
-        If mode = OpenMode.ForWrite AndAlso Not o.IsWriteEnabled Then OpenForWrite(o)
+        If mode = OpenMode.ForWrite AndAlso Not o.IsWriteEnabled Then OpenForWrite(o, forceOpenOnLockedLayer)
         Return o
     End Function
-    Friend Sub OpenForWrite(o As DBObject)
-        o.CheckWritable()
+    Friend Sub OpenForWrite(o As DBObject, Optional forceOpenOnLockedLayer As Boolean = False)
+        If Not forceOpenOnLockedLayer Then o.CheckWritable()
         If Not snapshots.ContainsKey(o) Then snapshots.Add(o, o.Snapshot())
         o.writeTrans = Me
     End Sub
