@@ -35,7 +35,7 @@ Public Class AcadAttributeCommons
     End Function
     ''' <summary>
     ''' Backslashes become spaces, so the length is kept. Example: "a\Pb" becomes "a Pb", and a
-    ''' trailing "\" becomes " ". Under Option Compare Text the check at 48 is case-insensitive, so
+    ''' trailing "\" becomes " ". Under Option Compare Text the check for N is case-insensitive, so
     ''' "\n" is kept as well as "\N".
     ''' </summary>
     Friend Shared Function SanitizeEscapeSequences(ByVal s As String) As String
@@ -113,10 +113,10 @@ Public Class AcadAttributeCommons
         Dim deftag As String
         Dim entity As DBObject
 
-        For Each ebjId As ObjectId In bt
+        For Each objId As ObjectId In bt
             defcontrol = Nothing
             Try
-                entity = tran.GetObject(ebjId, OpenMode.ForRead)
+                entity = tran.GetObject(objId, OpenMode.ForRead)
                 defcontrol = TryCast(entity, AttributeDefinition)
                 If defcontrol Is Nothing Then Continue For
 
@@ -128,14 +128,14 @@ Public Class AcadAttributeCommons
                 deftaglist.Add(deftag)
                 If deftag = attref.Tag.ToUpper Then
                     '<now we know we have found the attref tag>
-                    Dim defintcounter As Integer = 0
-                    For Each foundindefintionlist As String In deftaglist
-                        If foundindefintionlist = deftag Then defintcounter += 1
+                    Dim defcounter As Integer = 0
+                    For Each founddeftag As String In deftaglist
+                        If founddeftag = deftag Then defcounter += 1
                     Next
                     '<now we know how many times this tag has turned up in the definition list. If that is equal to the previously
                     'estimated index meaning if this is the second reference of tag > to appear in the list of references and if this
                     'is the second reference we come across in the list of definitiions, then we know we have found the correct one (#2)>
-                    If defintcounter = index Then Return defcontrol
+                    If defcounter = index Then Return defcontrol
                 End If
             Catch
             End Try
@@ -153,7 +153,7 @@ Public Class AcadAttributeCommons
         Dim unlocker As New UnlockLayer
         Dim db As Database = HostApplicationServices.WorkingDatabase
         ' The working database is switched to the block's database here. Every exit must put back
-        ' the saved db, as at 147 and 290.
+        ' the saved db, as both exits below do.
         HostApplicationServices.WorkingDatabase = btr.Database
         Try
             unlocker.Unlock(bref, tran)
@@ -169,17 +169,17 @@ Public Class AcadAttributeCommons
             Exit Sub
         End Try
         Dim atts As AttributeCollection = bref.AttributeCollection
-        Dim defboundlist As New List(Of String)
-        Dim refboundlist As New List(Of String)
+        Dim foundtaglist As New List(Of String)
+        Dim deftaglist As New List(Of String)
         Dim attreflist As New List(Of AttributeReference)
         Dim attdeflist As New List(Of AttributeDefinition)
         Dim reftag As String
         Dim deftag As String
         Dim attref As AttributeReference
-        For Each ebjId As ObjectId In btr
+        For Each objId As ObjectId In btr
             Dim definition As AttributeDefinition = Nothing
             Try
-                Dim entity As Autodesk.AutoCAD.DatabaseServices.Entity = DirectCast(tran.GetObject(ebjId, OpenMode.ForRead, True), Autodesk.AutoCAD.DatabaseServices.Entity)
+                Dim entity As Autodesk.AutoCAD.DatabaseServices.Entity = DirectCast(tran.GetObject(objId, OpenMode.ForRead, True), Autodesk.AutoCAD.DatabaseServices.Entity)
                 definition = TryCast(entity, AttributeDefinition)
                 If definition Is Nothing Then Continue For
                 If definition.Constant Then Continue For
@@ -188,26 +188,26 @@ Public Class AcadAttributeCommons
                 ' seen so far. The loop below picks the reference with the same occurrence number,
                 ' so repeated tags pair up in order instead of all binding to the first match.
                 Dim indexdef As Integer = 0
-                refboundlist.Add(deftag)
+                deftaglist.Add(deftag)
                 Dim isfound As Boolean
-                For Each defstring As String In refboundlist
+                For Each defstring As String In deftaglist
                     If defstring = deftag Then indexdef += 1
 
                 Next
 
                 ' attdeflist and attreflist are meant to stay index-aligned. Each definition gets
-                ' either its matched reference or Nothing, and the loop at 226 relies on this
+                ' either its matched reference or Nothing, and the loop further down relies on this
                 ' pairing.
                 attdeflist.Add(definition)
                 isfound = False
-                defboundlist.Clear()
+                foundtaglist.Clear()
                 For Each refId As ObjectId In atts
                     If refId.IsErased Then Continue For
                     attref = DirectCast(tran.GetObject(refId, OpenMode.ForRead), AttributeReference)
                     reftag = attref.Tag.ToUpper
                     Dim counter As Integer = 0
-                    If reftag = deftag Then defboundlist.Add(reftag)
-                    counter = defboundlist.Count
+                    If reftag = deftag Then foundtaglist.Add(reftag)
+                    counter = foundtaglist.Count
                     ''<This bit is important because otherwise it will pick up on two or more tags which have a same tag, which can happen
                     'with old drawings before 2010>
                     If reftag = deftag AndAlso indexdef = counter Then
@@ -222,9 +222,9 @@ Public Class AcadAttributeCommons
             End Try
         Next
         '<erase extra attreferences which aren't in the dynamic block>
-        For Each jid As ObjectId In atts
-            If jid.IsErased Then Continue For
-            attref = TryCast(tran.GetObject(jid, OpenMode.ForRead, True), AttributeReference)
+        For Each refId As ObjectId In atts
+            If refId.IsErased Then Continue For
+            attref = TryCast(tran.GetObject(refId, OpenMode.ForRead, True), AttributeReference)
             If attreflist.Contains(attref) Then Continue For
             Try
                 unlocker.Unlock(attref, tran)
@@ -398,8 +398,6 @@ Public Class AcadAttributeCommons
             End If
             Try
 
-                Dim mdwg As New AcadDrawing(newfield.Database, tran)
-
                 ' The field is only registered with the transaction when the reference is already
                 ' database-resident.
                 If newattref.ObjectId <> Nothing Then tran.AddNewlyCreatedDBObject(newfield, True)
@@ -465,7 +463,6 @@ Public Class UnlockLayer
             For Each id In idList
                 Dim thisDb As Database = id.Database
                 Dim thisTran As Transaction = thisDb.TransactionManager.TopTransaction
-                Dim tbl = DirectCast(thisTran.GetObject(thisDb.LayerTableId, OpenMode.ForRead), LayerTable)
                 Dim ltr = DirectCast(thisTran.GetObject(id, OpenMode.ForWrite), LayerTableRecord)
 
                 ltr.IsLocked = True
@@ -485,7 +482,6 @@ Public Class UnlockLayer
             If ent.IsWriteEnabled = False Then
                 If ent.Database Is Nothing Then Exit Sub
                 Dim thislayer As LayerTableRecord = Nothing
-                Dim layertable As LayerTable = DirectCast(tran.GetObject(ent.Database.LayerTableId, OpenMode.ForRead), LayerTable)
                 thislayer = DirectCast(tran.GetObject(ent.LayerId, OpenMode.ForRead), LayerTableRecord)
                 If thislayer.IsLocked Then
                     thislayer.UpgradeOpen()
