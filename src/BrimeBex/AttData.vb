@@ -53,8 +53,7 @@ Public Class AttData
 
     End Sub
     Friend Overridable Function CloneFor(newparent As BrefData) As AttData
-        Dim newatt = New AttData(Me, newparent)
-        Return newatt
+        Return New AttData(Me, newparent)
     End Function
 
     Public Overridable Property Imperial As Boolean?
@@ -110,12 +109,6 @@ Public Class AttData
     Public Overridable Sub LoadToCell(cell As DataGridViewCell, style_cellhasformatorfield As DataGridViewCellStyle)
         ' expect Att Field Cell
 
-
-        If AllowedValues IsNot Nothing Then
-            Dim n = AllowedValues.Count
-        End If
-
-
         cell.Value = Value
         cell.Tag = Me
         mCell = cell
@@ -138,12 +131,12 @@ Public Class AttData
         ' With no separate code, the typed text itself is checked for field and format codes.
         If String.IsNullOrEmpty(textcode) Then textcode = value
 
-        Dim hf As Boolean = AcadAttributeCommons.TextStringHasFields(textcode)
-        Dim hf2 As Boolean = AcadAttributeCommons.TextStringHasFormat(textcode)
+        Dim textHasFields As Boolean = AcadAttributeCommons.TextStringHasFields(textcode)
+        Dim textHasFormat As Boolean = AcadAttributeCommons.TextStringHasFormat(textcode)
 
         ' Plain text keeps no code. editedmtextcode being Nothing means the value is written as
         ' plain text.
-        If Not (hf Or hf2) Then textcode = Nothing
+        If Not (textHasFields Or textHasFormat) Then textcode = Nothing
 
         editedmtextcode = textcode
 
@@ -174,15 +167,15 @@ Public Class AttData
     End Function
 
     ''' <summary>
-    ''' att2 supplies the handle of the attribute to write, and Me supplies the value. The steps run
+    ''' target supplies the handle of the attribute to write, and Me supplies the value. The steps run
     ''' in order: unlock the layer, open for write, write, re-read through Sync, then clear the
     ''' edit.
     ''' </summary>
-    Public Overridable Sub Apply(att2 As AttData, mDwg As AcadDrawing, unlockL As UnlockLayer, Optional abref2 As AcadBlockReference = Nothing)
+    Public Overridable Sub Apply(target As AttData, mDwg As AcadDrawing, unlockL As UnlockLayer, Optional abref As AcadBlockReference = Nothing)
 
         Dim tranx = mDwg.Transaction
 
-        Dim attref As AttributeReference = Commons2.Handent(att2.handle.ToString, mDwg)
+        Dim attref As AttributeReference = Commons2.Handent(target.handle.ToString, mDwg)
 
         unlockL.Unlock(attref, tranx)
 
@@ -193,7 +186,6 @@ Public Class AttData
         ' When a code exists, it is written instead of the plain value so that fields and
         ' formatting are kept.
         textstring = Me.Value
-        Dim editedtextcode As String = editedmtextcode
 
         'Handle HASFIELD textcode
         If editedmtextcode IsNot Nothing Then textstring = editedmtextcode
@@ -373,8 +365,7 @@ Public Class AttData_Ex_Double
     End Sub
 
     Friend Overrides Function CloneFor(newparent As BrefData) As AttData
-        Dim newatt = New AttData_Ex_Double(Me, newparent)
-        Return newatt
+        Return New AttData_Ex_Double(Me, newparent)
     End Function
 
     Public Sub New(brefD As BrefData, Value As Double, ColumnHeaderAsTag As String, Optional Imperial As Boolean? = Nothing)
@@ -427,38 +418,38 @@ Public Class AttData_Ex_Double
 
     ''' <summary>
     ''' ChangeApplied must run first because it parses the edit into mDoubleValue, which the code
-    ''' below uses. abref2 has to be supplied.
+    ''' below uses. abref has to be supplied.
     ''' </summary>
-    Public Overrides Sub Apply(att2 As AttData, mDwg As AcadDrawing, unlockL As UnlockLayer, Optional abref2 As AcadBlockReference = Nothing)
+    Public Overrides Sub Apply(target As AttData, mDwg As AcadDrawing, unlockL As UnlockLayer, Optional abref As AcadBlockReference = Nothing)
 
         ChangeApplied()
 
-        abref2.BlockReference.UpgradeOpen()
+        abref.BlockReference.UpgradeOpen()
 
-        Dim p0 As Point3d = abref2.BlockReference.Position
+        Dim p0 As Point3d = abref.BlockReference.Position
 
         ' Position tags move the whole block. Any other tag sets the dynamic property whose name
         ' is the tag without its prefix.
-        Select Case att2.tag
+        Select Case target.tag
             Case PositionX
                 p0 = New Point3d(mDoubleValue, p0.Y, p0.Z)
-                MoveBlock(abref2, p0)
+                MoveBlock(abref, p0)
             Case PositionY
                 p0 = New Point3d(p0.X, mDoubleValue, p0.Z)
-                MoveBlock(abref2, p0)
+                MoveBlock(abref, p0)
             Case PositionZ
                 p0 = New Point3d(p0.X, p0.Y, mDoubleValue)
-                MoveBlock(abref2, p0)
+                MoveBlock(abref, p0)
             Case Else
-                abref2.GetDynProp(BrefData.TagFromDynamicProp(tag), mDoubleValue)
+                abref.GetDynProp(BrefData.TagFromDynamicProp(tag), mDoubleValue)
 
         End Select
 
     End Sub
-    Private Sub MoveBlock(abref As AcadBlockReference, P2 As Point3d)
+    Private Sub MoveBlock(abref As AcadBlockReference, newPosition As Point3d)
         ' Moves by the vector from the current to the target position. Example: at (10,5,0), an X
         ' edited to 12 gives a displacement of (2,0,0).
-        Dim oMatrix As Matrix3d = Matrix3d.Displacement(abref.BlockReference.Position.GetVectorTo(P2))
+        Dim oMatrix As Matrix3d = Matrix3d.Displacement(abref.BlockReference.Position.GetVectorTo(newPosition))
         abref.BlockReference.TransformBy(oMatrix)
 
     End Sub
@@ -478,8 +469,7 @@ Public Class AttData_Ex_String
     End Sub
 
     Friend Overrides Function CloneFor(newparent As BrefData) As AttData
-        Dim newatt = New AttData_Ex_String(Me, newparent)
-        Return newatt
+        Return New AttData_Ex_String(Me, newparent)
     End Function
 
     Public Sub New(brefD As BrefData, Value As String, ColumnHeaderAsTag As String)
@@ -517,14 +507,12 @@ Public Class AttData_Ex_String
 
     End Sub
 
-    Public Overrides Sub Apply(att2 As AttData, mDwg As AcadDrawing, unlockL As UnlockLayer, Optional abref2 As AcadBlockReference = Nothing)
+    Public Overrides Sub Apply(target As AttData, mDwg As AcadDrawing, unlockL As UnlockLayer, Optional abref As AcadBlockReference = Nothing)
 
-        abref2.BlockReference.UpgradeOpen()
-
-        Dim p0 As Point3d = abref2.BlockReference.Position
+        abref.BlockReference.UpgradeOpen()
 
         ' Value is read before ChangeApplied, so the pending edit is the one written.
-        abref2.GetDynProp(BrefData.TagFromDynamicProp(Me.tag), Me.Value)
+        abref.GetDynProp(BrefData.TagFromDynamicProp(Me.tag), Me.Value)
 
         ChangeApplied()
 
