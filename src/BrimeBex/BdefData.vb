@@ -53,7 +53,7 @@ Public Class BdefData
 
     End Sub
     ''' <summary>Collecting all block references of the block def</summary>
-    Public Sub InitBrefs(mDwg As AcadDrawing, Optional ss_ObjIds As ObjectId() = Nothing)
+    Public Sub InitBrefs(mDwg As AcadDrawing, Optional selectedIds As ObjectId() = Nothing)
 
         arTags = New List(Of String)
         arTags_Synced = New List(Of String)
@@ -70,22 +70,22 @@ Public Class BdefData
         Try
         Dim blocks As BlockTable = mDwg.Blocks(OpenMode.ForWrite)
         Dim BlockDef As BlockTableRecord = tranx.GetObject(blocks(BlockName), OpenMode.ForRead)
-        Dim ss_Bref_ObjIds As ObjectIdCollection
-        If ss_ObjIds Is Nothing Then
-            ss_Bref_ObjIds = BlockDef.GetBlockReferenceIds(True, True)
+        Dim brefIds As ObjectIdCollection
+        If selectedIds Is Nothing Then
+            brefIds = BlockDef.GetBlockReferenceIds(True, True)
         Else
-            ss_Bref_ObjIds = New ObjectIdCollection(ss_ObjIds)
+            brefIds = New ObjectIdCollection(selectedIds)
         End If
 
 
-        Dim isTargetBref As Boolean = False
+        Dim noNeedAttSync As Boolean = False
         Dim dotcount As Integer = 0
 
-        For Each objId As ObjectId In ss_Bref_ObjIds
+        For Each objId As ObjectId In brefIds
 
             ' With a selection, ids of other object classes and references to other definitions
             ' are skipped.
-            If ss_ObjIds IsNot Nothing AndAlso objId.ObjectClass.DxfName <> BlockReference32 Then Continue For
+            If selectedIds IsNot Nothing AndAlso objId.ObjectClass.DxfName <> BlockReferenceDxfName Then Continue For
             If dgvAttributesSpreadsheet.Canceled Then Exit For
 
             Dim bref As BlockReference = tranx.GetObject(objId, OpenMode.ForRead)
@@ -94,25 +94,25 @@ Public Class BdefData
 
             Dim brefd As BrefData = Nothing
 
-            If ss_ObjIds IsNot Nothing Then
+            If selectedIds IsNot Nothing Then
                 If bref.BlockTableRecord = BlockDef.Id Then
-                    brefd = New BrefData(Me, abref, isTargetBref)
+                    brefd = New BrefData(Me, abref, noNeedAttSync)
                 End If
             Else
-                brefd = New BrefData(Me, abref, isTargetBref)
+                brefd = New BrefData(Me, abref, noNeedAttSync)
             End If
 
             If brefd Is Nothing Then Continue For
 
-            ' Once a reference has no synced attributes, isTargetBref stays True and is passed
+            ' Once a reference has no synced attributes, noNeedAttSync stays True and is passed
             ' into every later reference, so those skip the sync pass.
-            If brefd.attDatasSynced.Count = 0 Then isTargetBref = True
+            If brefd.attDatasSynced.Count = 0 Then noNeedAttSync = True
 
             ' The quick-scan cap counts only the leading run of matching references, and at most
             ' nine are added. The first reference that does not match sets dotcount to -1, which
             ' turns the cap off for the rest.
             If parent._quickScan Then
-                If (brefd.attDatas.Count = 0 AndAlso Not dotcount < 0) And isTargetBref Then
+                If (brefd.attDatas.Count = 0 AndAlso Not dotcount < 0) And noNeedAttSync Then
                     dotcount = dotcount + 1
 
                     If dotcount < 10 Then
@@ -120,7 +120,7 @@ Public Class BdefData
                         Continue For
                     Else
                         parent.LogMessage("More than 10 block references: " & BlockName)
-                        parent.LogMessage((ss_Bref_ObjIds.Count - 9).ToString & " object(s) ignored")
+                        parent.LogMessage((brefIds.Count - 9).ToString & " object(s) ignored")
                         parent.LogMessage("Numbers of object msg is limited to 10.")
                         Exit For
                     End If

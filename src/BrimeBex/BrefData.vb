@@ -14,15 +14,15 @@ Public Class BrefData
     ''' <summary>
     ''' For a clone, this is the reference it was made from. AssignHandle clears it.
     ''' </summary>
-    Private mBrotherRef As BrefData
+    Private mSource As BrefData
     Private mHandle As Handle
 
     Friend Function GetSource() As BrefData
-        Return mBrotherRef
+        Return mSource
     End Function
 
     Private Sub SetSource(value As BrefData)
-        mBrotherRef = value
+        mSource = value
     End Sub
 
     Public Property handle As Handle
@@ -99,12 +99,10 @@ Public Class BrefData
         Position = brefD.Position
 
         isLeader = GetSource().isLeader
-        Dim att0 As AttData
 
         For Each att_ As AttData In brefD.attDatas
 
-            att0 = att_.CloneFor(Me)
-            attDatas.Add(att0)
+            attDatas.Add(att_.CloneFor(Me))
         Next
 
     End Sub
@@ -184,7 +182,7 @@ Public Class BrefData
         Dim blockdef As BlockTableRecord = Nothing
         blockdef = tranx.GetObject(mDwg.Blocks(OpenMode.ForRead)(BlockName), OpenMode.ForRead)
 
-        Dim att1 As AttData_Ex_Double
+        Dim doubleAtt As AttData_Ex_Double
 
         ' Pass 1 reads the attributes as they are found. Pass 2 runs AttributesSYNC and reads them
         ' again into attDatasSynced. noNeedAttSync skips pass 2.
@@ -212,21 +210,21 @@ Public Class BrefData
 
                 Dim counttags As Integer = 0
                 aList.Add(tagname)
-                Dim att0 As AttData
+                Dim att As AttData
                 For Each tg As String In aList
                     If tg = tagname Then counttags = counttags + 1
                 Next
 
                 If attdef = Nothing Then
-                    att0 = New AttData(aref, Me, counttags, vbNullString, mDwg)
+                    att = New AttData(aref, Me, counttags, vbNullString, mDwg)
                 Else
-                    att0 = New AttData(aref, Me, counttags, attdef.Prompt, mDwg)
+                    att = New AttData(aref, Me, counttags, attdef.Prompt, mDwg)
 
                 End If
                 If ii = 1 Then
-                    attDatas.Add(att0)
+                    attDatas.Add(att)
                 Else
-                    attDatasSynced.Add(att0)
+                    attDatasSynced.Add(att)
                 End If
 
             Next
@@ -251,41 +249,41 @@ Public Class BrefData
 
         ' Each insert goes to index 0, so Z, Y, X inserted in that order end up as X, Y, Z at
         ' indexes 0 to 2, ahead of the attributes.
-        att1 = New AttData_Ex_Double(Me, Position.Z, PositionZ, dgvAttributesSpreadsheet.Imperial)
-        Add2Attlist(att1, True)
+        doubleAtt = New AttData_Ex_Double(Me, Position.Z, PositionZ, dgvAttributesSpreadsheet.Imperial)
+        Add2Attlist(doubleAtt, True)
 
-        att1 = New AttData_Ex_Double(Me, Position.Y, PositionY, dgvAttributesSpreadsheet.Imperial)
-        Add2Attlist(att1, True)
+        doubleAtt = New AttData_Ex_Double(Me, Position.Y, PositionY, dgvAttributesSpreadsheet.Imperial)
+        Add2Attlist(doubleAtt, True)
 
-        att1 = New AttData_Ex_Double(Me, Position.X, PositionX, dgvAttributesSpreadsheet.Imperial)
-        Add2Attlist(att1, True)
+        doubleAtt = New AttData_Ex_Double(Me, Position.X, PositionX, dgvAttributesSpreadsheet.Imperial)
+        Add2Attlist(doubleAtt, True)
 
         If abref.BlockReference.IsDynamicBlock Then
 
             For Each dynPr As DynamicBlockReferenceProperty In abref.BlockReference.DynamicBlockReferencePropertyCollection
                 If dynPr.PropertyName = BlockOrientation Then Continue For
                 If dynPr.UnitsType = DynamicBlockReferencePropertyUnitsType.Distance Then
-                    att1 = New AttData_Ex_Double(Me, DirectCast(dynPr.Value, Double), dynPr.PropertyName, dgvAttributesSpreadsheet.Imperial)
+                    doubleAtt = New AttData_Ex_Double(Me, DirectCast(dynPr.Value, Double), dynPr.PropertyName, dgvAttributesSpreadsheet.Imperial)
                     Dim valueList() = dynPr.GetAllowedValues
                     If valueList IsNot Nothing AndAlso valueList.Length <> 0 Then
-                        att1.AllowedValues.AddRange(dynPr.GetAllowedValues)
+                        doubleAtt.AllowedValues.AddRange(dynPr.GetAllowedValues)
                     End If
-                    Add2Attlist(att1)
+                    Add2Attlist(doubleAtt)
 
                 ElseIf dynPr.UnitsType = DynamicBlockReferencePropertyUnitsType.Angular Then
                     ' No Imperial argument is passed, so angles are formatted with Imperial as
                     ' Nothing.
-                    att1 = New AttData_Ex_Double(Me, DirectCast(dynPr.Value, Double), dynPr.PropertyName)
+                    doubleAtt = New AttData_Ex_Double(Me, DirectCast(dynPr.Value, Double), dynPr.PropertyName)
 
-                    Add2Attlist(att1)
+                    Add2Attlist(doubleAtt)
 
                 ElseIf dynPr.UnitsType = DynamicBlockReferencePropertyUnitsType.NoUnits Then
-                    Dim a1 As New AttData_Ex_String(Me, dynPr.Value.ToString, dynPr.PropertyName)
+                    Dim stringAtt As New AttData_Ex_String(Me, dynPr.Value.ToString, dynPr.PropertyName)
                     Dim valueList() = dynPr.GetAllowedValues
                     If valueList IsNot Nothing AndAlso valueList.Length <> 0 Then
-                        a1.AllowedValues.AddRange(dynPr.GetAllowedValues)
+                        stringAtt.AllowedValues.AddRange(dynPr.GetAllowedValues)
                     End If
-                    Add2Attlist(a1)
+                    Add2Attlist(stringAtt)
                 End If
             Next
         End If
@@ -320,9 +318,9 @@ Public Class BrefData
         Dim brefDef As BlockTableRecord = tranx.GetObject(ent.BlockId, OpenMode.ForRead)
 
         If brefDef.IsLayout Then
-            Dim layoutflow As Layout = tranx.GetObject(brefDef.LayoutId, OpenMode.ForRead)
-            layout = TabBa & layoutflow.LayoutName & ")"
-            layoutTab = layoutflow.TabOrder
+            Dim layoutRecord As Layout = tranx.GetObject(brefDef.LayoutId, OpenMode.ForRead)
+            layout = LayoutTabPrefix & layoutRecord.LayoutName & ")"
+            layoutTab = layoutRecord.TabOrder
         Else
             layout = ent.BlockName
         End If

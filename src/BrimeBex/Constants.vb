@@ -11,9 +11,9 @@ Public Module Constants
     Public Const BackSlash As String = "\N"
     Public Const MLineBreakCode As String = "\P"
     Public Const NoValue As String = "####"
-    Public Const BlockReference32 As String = "INSERT"
+    Public Const BlockReferenceDxfName As String = "INSERT"
     Public Const BlockOrientation As String = "Origin"
     Public Const DynPrPrompt As String = "Dynamic property"
-    Public Const TabBa As String = "Layout ("
+    Public Const LayoutTabPrefix As String = "Layout ("
 End Module
 End Namespace
