@@ -65,7 +65,6 @@ Partial Public Class DwgData
         Using acTrans
 
             Dim aBtr As BlockTableRecord
-            Dim tx As Transaction = acTrans
 
             Dim adoc As AcadDrawing = New AcadDrawing(bDatabase, acTrans)
 
@@ -105,10 +104,10 @@ Partial Public Class DwgData
                             LogEvent.Invoke(cs_DwgData.scanning & aBtr.Name, False)
                         End If
 
-                        Dim blockname As AcadBlock = New AcadBlock(aBtr, adoc)
+                        Dim ablock As AcadBlock = New AcadBlock(aBtr, adoc)
 
                         'Bdefs from Matched Blocks and Nestedblocks (blocks that are not anonymous, nor contained in Layouts)
-                        Dim blockdef As BdefData = New BdefData(blockname, Me)
+                        Dim blockdef As BdefData = New BdefData(ablock, Me)
 
                         Me.BdefDataCollection.Add(blockdef.BlockName, blockdef)
 
@@ -116,13 +115,13 @@ Partial Public Class DwgData
 
                         ' Linked unnamed blocks take the parent's matched flag, so their
                         ' references load together with it.
-                        Dim linked As List(Of String) = blockname.AllLinkedUnnamedBlocks(Nothing)
+                        Dim linked As List(Of String) = ablock.AllLinkedUnnamedBlocks(Nothing)
 
                         If linked IsNot Nothing AndAlso linked.Count <> 0 Then
                             For Each linkeditem As String In linked
-                                aBtr = tx.GetObject(table(linkeditem), OpenMode.ForRead)
-                                blockname = New AcadBlock(aBtr, adoc)
-                                blockdef = New BdefData(blockname, Me)
+                                aBtr = acTrans.GetObject(table(linkeditem), OpenMode.ForRead)
+                                ablock = New AcadBlock(aBtr, adoc)
+                                blockdef = New BdefData(ablock, Me)
                                 blockdef.matched = match
                                 Me.BdefDataCollection.Add(blockdef.BlockName, blockdef)
                             Next

@@ -24,7 +24,7 @@ Partial Public Class DwgData
     ''' Copies grid values into every AttData of matched references. Only mRows is searched, not the
     ''' rows of dgv, and the first matching row wins.
     ''' </summary>
-    Private Sub LoadFromDataGrid(ByVal dgv As dgvAttributesSpreadsheet, Optional lonlyDoVisibleAttributesMatching As Boolean = True)
+    Private Sub LoadFromDataGrid(ByVal dgv As dgvAttributesSpreadsheet, Optional visibleonly As Boolean = True)
 
         If errorOpen Then
             Return
@@ -47,7 +47,7 @@ Partial Public Class DwgData
                     End If
 
                     'Do not search on thise rows
-                    If lonlyDoVisibleAttributesMatching AndAlso Not row.Visible Then
+                    If visibleonly AndAlso Not row.Visible Then
                         Continue For
                     End If
 
@@ -100,7 +100,7 @@ Partial Public Class DwgData
                                 Dim column As DataGridViewColumn = dgv.DataGridView.Columns(cell.ColumnIndex)
                                 ' In visible-only mode an attribute under a hidden column gets
                                 ' SetValue(Nothing, Nothing) instead of the cell value.
-                                If Not column.Visible And lonlyDoVisibleAttributesMatching Then
+                                If Not column.Visible And visibleonly Then
                                     attData.SetValue(Nothing, Nothing)
                                 Else
                                     attData.LoadFromCell(cell)
@@ -115,7 +115,7 @@ Partial Public Class DwgData
                 Else
                     ' A reference with no visible row gets the same reset on all its attributes in
                     ' visible-only mode; otherwise it is left untouched.
-                    If lonlyDoVisibleAttributesMatching Then
+                    If visibleonly Then
                         Dim lists As New List(Of Object)
 
                         lists.Add(brefData.attDatas)
@@ -144,16 +144,16 @@ Partial Public Class DwgData
             Return False
         End If
 
-        For Each blockname As BdefData In BdefDataCollection.Values
-            If Not blockname.matched Then
+        For Each bdefData As BdefData In BdefDataCollection.Values
+            If Not bdefData.matched Then
                 Continue For
             End If
 
-            If blockname.BrefDatas Is Nothing Then
+            If bdefData.BrefDatas Is Nothing Then
                 Continue For
             End If
 
-            For Each iBrefData As BrefData In blockname.BrefDatas
+            For Each iBrefData As BrefData In bdefData.BrefDatas
                 If iBrefData.HasSource() Then
                     Return True
                 End If
@@ -267,11 +267,7 @@ Partial Public Class DwgData
 
 #Region "constructors"
 
-    ''' <summary>
-    ''' The reInit argument is stored as _searchMleader; LoadDrawing passes its searchMleader value
-    ''' here.
-    ''' </summary>
-    Private Sub New(dwgPath As String, Optional reInit As Boolean = False, Optional MleaderAll As Boolean = False)
+    Private Sub New(dwgPath As String, Optional searchMleader As Boolean = False, Optional MleaderAll As Boolean = False)
         If Not dgvAttributesSpreadsheet._activated Then
             Return
         End If
@@ -289,7 +285,7 @@ Partial Public Class DwgData
             _handlersAdded = True
         End If
 
-        _searchMleader = reInit
+        _searchMleader = searchMleader
 
         _mleaderAll = MleaderAll
 
@@ -532,25 +528,25 @@ Partial Public Class DwgData
     ''' Leaders without attributes are skipped. The content block must already be a key in
     ''' BdefDataCollection, or the indexer throws KeyNotFoundException.
     ''' </summary>
-    Private Sub AddMleaderBref(ByVal a_mleader As MLeader, ByVal tx As Transaction)
+    Private Sub AddMleaderBref(ByVal leader As MLeader, ByVal tx As Transaction)
 
-        Dim lAttributes As List(Of ObjectId)
-        Dim tagsSequence As New List(Of String)
-        Dim prompts As New List(Of String)
+        Dim attdefIds As List(Of ObjectId)
+        Dim textstrings As New List(Of String)
+        Dim textcodestrings As New List(Of String)
         Dim blockTableRecordId As ObjectId = ObjectId.Null
-        lAttributes = AcadAttributeCommons.GetMLeaderAttributes(a_mleader, tx, blockTableRecordId, tagsSequence, prompts)
-        If lAttributes Is Nothing OrElse lAttributes.Count <= 0 Then
+        attdefIds = AcadAttributeCommons.GetMLeaderAttributes(leader, tx, blockTableRecordId, textstrings, textcodestrings)
+        If attdefIds Is Nothing OrElse attdefIds.Count <= 0 Then
             Return
         End If
 
         Dim blockTableRecord As BlockTableRecord = TryCast(tx.GetObject(blockTableRecordId, OpenMode.ForRead), BlockTableRecord)
         Dim aBdefData As BdefData = BdefDataCollection(blockTableRecord.Name)
         Dim aBrefData As BrefData = New BrefData(aBdefData,
-                                                a_mleader,
-                                                lAttributes,
-                                                tagsSequence,
+                                                leader,
+                                                attdefIds,
+                                                textstrings,
                                                 tx,
-                                                prompts)
+                                                textcodestrings)
         _mleaderBrefDatas.Add(aBrefData)
 
 
@@ -725,12 +721,12 @@ Partial Public Class DwgData
             handle = handle.Substring(dgvAttributesSpreadsheet.prefix_for_clonedBrefData.Length)
         End If
 
-        For Each blockname As BdefData In Me.BdefDataCollection.Values
-            If blockname.BrefDatas Is Nothing Then
+        For Each bdefData As BdefData In Me.BdefDataCollection.Values
+            If bdefData.BrefDatas Is Nothing Then
                 Continue For
             End If
 
-            For Each brefdata As BrefData In blockname.BrefDatas
+            For Each brefdata As BrefData In bdefData.BrefDatas
 
                 If brefdata.handle.ToString = handle Then
 
@@ -852,8 +848,8 @@ Partial Public Class DwgData
 
             Dim table As BlockTable = adoc.Blocks(OpenMode.ForRead)
 
-            For Each btr2 As ObjectId In table
-                allblocks.Add(btr2)
+            For Each btrId As ObjectId In table
+                allblocks.Add(btrId)
             Next
 
             tx.Commit()
@@ -934,7 +930,6 @@ Partial Public Class DwgData
         Dim blockAttributeInfos As New List(Of BlockInfo)
         Try
             Using tx As Transaction = bDatabase.TransactionManager.StartOpenCloseTransaction()
-                Dim changedBlockIdCollection As New ObjectIdCollection()
                 For Each blockId As ObjectId In blockIds
                     Dim obj As DBObject = tx.GetObject(blockId, OpenMode.ForWrite, False, True)
                     If TypeOf obj Is BlockReference Then
@@ -976,7 +971,6 @@ Partial Public Class DwgData
         Dim blockAttributeInfos As New List(Of BlockInfo)
         Try
             Using tx As Transaction = bDatabase.TransactionManager.StartOpenCloseTransaction()
-                Dim changedBlockIdCollection As New ObjectIdCollection()
                 For Each blockId As ObjectId In blockIds
                     Dim blockTableRecord As BlockTableRecord = tx.GetObject(blockId, OpenMode.ForWrite)
                     For Each id As ObjectId In blockTableRecord
@@ -1100,7 +1094,7 @@ Partial Public Class DwgData
                   ByVal tx As Transaction,
                   ByVal unlocker As UnlockLayer)
 
-        Dim blockname As BdefData = brefdata.parent
+        Dim bdefData As BdefData = brefdata.parent
 
         Dim attDatas As List(Of AttData)
         If ATTSYNC Then
@@ -1111,9 +1105,9 @@ Partial Public Class DwgData
         End If
 
         Dim blockreference As BlockReference = Nothing
-        Dim mleaderForStyling As MLeader = Nothing
+        Dim leader As MLeader = Nothing
 
-        Dim mleader_was_cloned As Boolean = False
+        Dim wasCloned As Boolean = False
 
         If attDatas.Count > 0 Then
 
@@ -1121,8 +1115,7 @@ Partial Public Class DwgData
             Try
                 Dim ent As Entity = Nothing
                 If brefdata.HasSource() Then
-                    'Clone mleader
-                    mleader_was_cloned = True
+                    wasCloned = True
                     ent = TryCast(Commons2.Handent(brefdata.GetSource().handle.ToString, adoc), Entity)
                     Dim aBlockTableRecord As BlockTableRecord = TryCast(adoc.Transaction.GetObject(ent.BlockId, OpenMode.ForWrite), BlockTableRecord)
                     ent = TryCast(ent.Clone(), Entity)
@@ -1133,7 +1126,7 @@ Partial Public Class DwgData
                     ent = TryCast(Commons2.Handent(brefdata.handle.ToString, adoc), Entity)
                 End If
                 If brefdata.isLeader Then
-                    mleaderForStyling = ent
+                    leader = ent
                 Else
                     blockreference = ent
                 End If
@@ -1149,7 +1142,7 @@ Partial Public Class DwgData
             Dim acadbref As AcadBlockReference = New AcadBlockReference(blockreference, adoc)
             ' Reads the reference as it is now, to get the attribute objects the edits are applied
             ' onto.
-            Dim brefdata2 As New BrefData(blockname, acadbref, True)
+            Dim currentBrefData As New BrefData(bdefData, acadbref, True)
             If ATTSYNC Then
 
                 Dim brid As ObjectId = adoc.Blocks(OpenMode.ForRead)(blockreference.Name)
@@ -1160,23 +1153,23 @@ Partial Public Class DwgData
                 AcadAttributeCommons.AttributesSYNC(btr, blockreference, tx, False)
 
                 ' Rebuilt after the sync so the targets match the synced attribute set.
-                brefdata2 = New BrefData(blockname, New AcadBlockReference(blockreference, adoc), True)
+                currentBrefData = New BrefData(bdefData, New AcadBlockReference(blockreference, adoc), True)
 
 
             End If
             Dim updated_dyn_properties As Boolean = False
 
-            For Each attDataMuje As AttData In attDatas
+            For Each attData As AttData In attDatas
 
-                If attDataMuje.IsModified Or mleader_was_cloned Then
-                    For Each attData_nuevo As AttData In brefdata2.attDatas
+                If attData.IsModified Or wasCloned Then
+                    For Each currentAttData As AttData In currentBrefData.attDatas
 
                         ' Tags are paired by TagFull, and only the first match is used.
-                        If attData_nuevo.TagFull() = attDataMuje.TagFull() Then
+                        If currentAttData.TagFull() = attData.TagFull() Then
 
-                            attDataMuje.Apply(attData_nuevo, adoc, unlocker, acadbref)
+                            attData.Apply(currentAttData, adoc, unlocker, acadbref)
 
-                            If attDataMuje.IsPositionOrDynProp AndAlso BrefData.IsDynPropTag(attDataMuje.tag) Then
+                            If attData.IsPositionOrDynProp AndAlso BrefData.IsDynPropTag(attData.tag) Then
                                 updated_dyn_properties = True
                             End If
 
@@ -1191,17 +1184,17 @@ Partial Public Class DwgData
             ' reference, not only the edited ones.
             If updated_dyn_properties Then
 
-                For Each attDataMuje As AttData In attDatas
+                For Each attData As AttData In attDatas
 
 
-                    If attDataMuje.IsPositionOrDynProp AndAlso BrefData.IsDynPropTag(attDataMuje.tag) Then
+                    If attData.IsPositionOrDynProp AndAlso BrefData.IsDynPropTag(attData.tag) Then
 
-                        attDataMuje.SetValue(acadbref.GetDynProp(BrefData.TagFromDynamicProp(attDataMuje.tag), Nothing).ToString, Nothing)
+                        attData.SetValue(acadbref.GetDynProp(BrefData.TagFromDynamicProp(attData.tag), Nothing).ToString, Nothing)
                         ' Exact type check: only AttData_Ex_String cells are refreshed, not
                         ' subclasses.
-                        If attDataMuje.GetType Is GetType(AttData_Ex_String) Then
-                            If attDataMuje.mCell IsNot Nothing Then
-                                attDataMuje.mCell.Value = attDataMuje.Value
+                        If attData.GetType Is GetType(AttData_Ex_String) Then
+                            If attData.mCell IsNot Nothing Then
+                                attData.mCell.Value = attData.Value
                             End If
                         End If
                     End If
@@ -1210,32 +1203,32 @@ Partial Public Class DwgData
             End If
 
 
-        ElseIf mleaderForStyling <> Nothing Then
+        ElseIf leader <> Nothing Then
 
-            unlocker.Unlock(mleaderForStyling, tx)
+            unlocker.Unlock(leader, tx)
 
-            For Each attDataMuje As AttData In attDatas
+            For Each attData As AttData In attDatas
 
                 'Modify the attref on the call, not on the previously updated
                 'entity or the updates will be overwritten
-                If Not attDataMuje.IsModified Then
+                If Not attData.IsModified Then
                     Continue For
                 End If
 
                 'find attdef
-                Dim attDef As AttributeDefinition = Commons2.Handent(attDataMuje.handle.ToString, adoc)
+                Dim attDef As AttributeDefinition = Commons2.Handent(attData.handle.ToString, adoc)
                 'Get the secondary btr
-                mleaderForStyling = tx.GetObject(mleaderForStyling.ObjectId, OpenMode.ForWrite)
+                leader = tx.GetObject(leader.ObjectId, OpenMode.ForWrite)
 
-                Dim attRef As AttributeReference = mleaderForStyling.GetBlockAttribute(attDef.ObjectId)
-                AcadAttributeCommons.SetTextForAttribute(attRef, attDataMuje.Value, tx, True)
+                Dim attRef As AttributeReference = leader.GetBlockAttribute(attDef.ObjectId)
+                AcadAttributeCommons.SetTextForAttribute(attRef, attData.Value, tx, True)
 
-                mleaderForStyling.SetBlockAttribute(attDef.ObjectId, attRef)
+                leader.SetBlockAttribute(attDef.ObjectId, attRef)
                 attRef.Dispose()
 
                 ' Marked applied only after SetBlockAttribute has written the value into the
                 ' leader.
-                attDataMuje.ChangeApplied()
+                attData.ChangeApplied()
 
             Next
 
@@ -1341,8 +1334,6 @@ Partial Public Class DwgData
 
         InitColumnNames(tags, prompts)
 
-        Dim c As Long = 0
-
         For Each iDwgData As DwgData In DwgDataCollection.Values
 
             If iDwgData.errorOpen Then
@@ -1354,8 +1345,6 @@ Partial Public Class DwgData
                 If Not bdefdata.matched OrElse bdefdata.BrefDatas Is Nothing Then
                     Continue For
                 End If
-
-                c += bdefdata.BrefDatas.Count
 
                 Dim arTags As List(Of String)
                 If ATTSYNC Then
