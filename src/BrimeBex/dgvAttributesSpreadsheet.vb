@@ -137,8 +137,8 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
         DataGridView.RowHeadersVisible = True
         DataGridView.RowHeadersWidth = 20
         DataGridView.RowHeadersWidthSizeMode = DataGridViewRowHeadersWidthSizeMode.DisableResizing
-        AddHandler DataGridView.CellBeginEdit, AddressOf dgvolor_CellBeginEdit
-        AddHandler DataGridView.CellEndEdit, AddressOf dgvolor_CellEndEdit
+        AddHandler DataGridView.CellBeginEdit, AddressOf dgv_CellBeginEdit
+        AddHandler DataGridView.CellEndEdit, AddressOf dgv_CellEndEdit
 
         AddHandler ValidateShowHideColumns, AddressOf dgvValidateShowHideColumnsEvent
 
@@ -163,29 +163,29 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
         AddContextMenu(True)
         ' Disabled until UpdateSumStatus finds visible rows.
         cmenu.Enabled = False
-        Dim mcmenu1 As ToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
-        mcmenu1.Name = ResourceStrings.HideColumnsMenuName()
-        mcmenu1.Size = New System.Drawing.Size(132, 22)
-        mcmenu1.Text = ResourceStrings.HideColumnsMenuText()
-        cmenu.Items.Add(mcmenu1)
-        AddHandler mcmenu1.Click, AddressOf HideSelectedColumns
+        Dim menuItem As ToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
+        menuItem.Name = ResourceStrings.HideColumnsMenuName()
+        menuItem.Size = New System.Drawing.Size(132, 22)
+        menuItem.Text = ResourceStrings.HideColumnsMenuText()
+        cmenu.Items.Add(menuItem)
+        AddHandler menuItem.Click, AddressOf HideSelectedColumns
 
-        mcmenu1 = New System.Windows.Forms.ToolStripMenuItem
-        mcmenu1.Name = ResourceStrings.HideRowsMenuName()
-        mcmenu1.Size = New System.Drawing.Size(132, 22)
-        mcmenu1.Text = ResourceStrings.HideRowsMenuText()
-        cmenu.Items.Add(mcmenu1)
-        AddHandler mcmenu1.Click, AddressOf HideSelectedRows
+        menuItem = New System.Windows.Forms.ToolStripMenuItem
+        menuItem.Name = ResourceStrings.HideRowsMenuName()
+        menuItem.Size = New System.Drawing.Size(132, 22)
+        menuItem.Text = ResourceStrings.HideRowsMenuText()
+        cmenu.Items.Add(menuItem)
+        AddHandler menuItem.Click, AddressOf HideSelectedRows
 
-        Dim mSep11 As New ToolStripSeparator
-        cmenu.Items.AddRange(New ToolStripItem() {mSep11})
+        Dim separator As New ToolStripSeparator
+        cmenu.Items.AddRange(New ToolStripItem() {separator})
 
-        mcmenu1 = New System.Windows.Forms.ToolStripMenuItem
-        mcmenu1.Name = ResourceStrings.RestoreOriginalsMenuName()
-        mcmenu1.Size = New System.Drawing.Size(132, 22)
-        mcmenu1.Text = ResourceStrings.RestoreOriginalsMenuText()
-        cmenu.Items.Add(mcmenu1)
-        AddHandler mcmenu1.Click, AddressOf RestoreOriginalValuesInSelection
+        menuItem = New System.Windows.Forms.ToolStripMenuItem
+        menuItem.Name = ResourceStrings.RestoreOriginalsMenuName()
+        menuItem.Size = New System.Drawing.Size(132, 22)
+        menuItem.Text = ResourceStrings.RestoreOriginalsMenuText()
+        cmenu.Items.Add(menuItem)
+        AddHandler menuItem.Click, AddressOf RestoreOriginalValuesInSelection
 
     End Sub
 
@@ -197,13 +197,13 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
 
     End Sub
 
-    Private Sub dgvValidateShowHideColumnsEvent(DyckeysVals As Dictionary(Of System.Windows.Forms.DataGridViewColumn, String))
+    Private Sub dgvValidateShowHideColumnsEvent(columns As Dictionary(Of System.Windows.Forms.DataGridViewColumn, String))
         Dim colsToRemove As New List(Of System.Windows.Forms.DataGridViewColumn)
         Dim filteredColumnIDs As List(Of DataGridViewColumn) = Me.FilteredColumns(True)
 
         ' The fixed columns, the block name column and columns with no values are removed from the
         ' show/hide list, so users cannot toggle them there.
-        For Each key In DyckeysVals.Keys
+        For Each key In columns.Keys
             If key Is Me.FormatColumn1 OrElse
                 key Is Me.AttType OrElse
                 key Is Me.Layout OrElse key.Name = ResourceStrings.EffectiveNameColumn() Then
@@ -211,23 +211,23 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
             End If
         Next
         For Each col In colsToRemove
-            DyckeysVals.Remove(col)
+            columns.Remove(col)
         Next
 
         For Each col In filteredColumnIDs
-            DyckeysVals.Remove(col)
+            columns.Remove(col)
         Next
 
         Dim i As Integer, text As String
-        For i = 0 To DyckeysVals.Count - 1
-            Dim col As DataGridViewColumn = DyckeysVals.Keys.ElementAt(i)
-            text = DyckeysVals.Item(col)
+        For i = 0 To columns.Count - 1
+            Dim col As DataGridViewColumn = columns.Keys.ElementAt(i)
+            text = columns.Item(col)
             ' Headers may carry a path on a second line; only the first line is listed. A header
             ' starting with a newline is left as it is, because sep_idx must be above 0.
             Dim sep_idx As Integer = text.IndexOf(Environment.NewLine)
             If sep_idx > 0 Then
                 text = text.Substring(0, sep_idx)
-                DyckeysVals.Item(col) = text
+                columns.Item(col) = text
             End If
 
         Next
@@ -260,11 +260,11 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
 
     ''' <summary>
     ''' Returns every column after the first four in which no data row holds a value other than
-    ''' NoMatchValue or Nothing. Row 0 is the filter row and is always skipped. With showRowZeroOnly
+    ''' NoMatchValue or Nothing. Row 0 is the filter row and is always skipped. With visibleRowsOnly
     ''' True, only visible rows are checked, so a column can count as empty under the current
     ''' filter.
     ''' </summary>
-    Private Function FilteredColumns(Optional showRowZeroOnly As Boolean = False) As List(Of DataGridViewColumn)
+    Private Function FilteredColumns(Optional visibleRowsOnly As Boolean = False) As List(Of DataGridViewColumn)
 
         Dim filteredColumnIDs As New List(Of DataGridViewColumn)
 
@@ -273,22 +273,22 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
             colcntr += 1
             If colcntr > 4 Then
                 Dim cell As DataGridViewCell = Nothing
-                Dim foundnomatch As Boolean = False
+                Dim foundvalue As Boolean = False
 
                 For Each row As DataGridViewRow In Me.DataGridView.Rows
                     ' Without the parentheses this condition would differ: And binds tighter than
                     ' Or in Visual Basic.
-                    If row.Index > 0 AndAlso (Not showRowZeroOnly Or row.Visible) Then
+                    If row.Index > 0 AndAlso (Not visibleRowsOnly Or row.Visible) Then
                         cell = row.Cells(col.Index)
                         If cell.Value IsNot Nothing AndAlso
                         cell.Value.ToString <> ResourceStrings.NoMatchValue() Then
-                            foundnomatch = True
+                            foundvalue = True
                             Exit For
                         End If
                     End If
                 Next
 
-                If Not foundnomatch Then
+                If Not foundvalue Then
                     filteredColumnIDs.Add(col)
                 End If
             End If
@@ -539,7 +539,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
             'POPULATE COLUMN RANGE AND DATAGRIDVIEW
             '1 EACH COLUMN HAS A PARAMETER, AND 1 EACH ROW HAS A BLOCK INSERT BREF WITH VALUES FILLED IN..
 
-            CurrentColSetupforAtts2()
+            CurrentColSetupforAtts()
 
             ApplySavedColWidths(append)
 
@@ -755,12 +755,12 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
         End If
     End Sub
 
-    Private Sub CurrentColSetupforAtts2()
+    Private Sub CurrentColSetupforAtts()
         RemoveHandler Me.DataGridView.ColumnWidthChanged, AddressOf dgvColumns_ColumnsWidthChanged
-        Dim allBdefNames As List(Of String) = Nothing
-        Dim allBdefPaths As List(Of String) = Nothing
-        DwgData.GetColumnNames(allBdefNames, allBdefPaths, ATTSYNC)
-        Call FilterNAColumns(allBdefNames, allBdefPaths)
+        Dim tags As List(Of String) = Nothing
+        Dim prompts As List(Of String) = Nothing
+        DwgData.GetColumnNames(tags, prompts, ATTSYNC)
+        Call AddNewColumns(tags, prompts)
         AddHandler Me.DataGridView.ColumnWidthChanged, AddressOf dgvColumns_ColumnsWidthChanged
 
     End Sub
@@ -782,43 +782,43 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
     End Function
 
     ''' <summary>
-    ''' allBdefPaths runs parallel to allBdefNames. colindex advances for columns that already exist
+    ''' prompts runs parallel to tags. colindex advances for columns that already exist
     ''' too, so the two lists stay aligned.
     ''' </summary>
-    Private Sub FilterNAColumns(ByVal allBdefNames As List(Of String), ByVal allBdefPaths As List(Of String))
+    Private Sub AddNewColumns(ByVal tags As List(Of String), ByVal prompts As List(Of String))
         Dim colindex As Integer = 0
         Dim col As DataGridViewColumn
-        For Each bdefName As String In allBdefNames
-            Dim propname As String = bdefName
-            If Not DataGridView.Columns.Contains(bdefName) Then
-                Dim currentcolA As Integer = DataGridView.Columns.Add(bdefName, propname)
-                col = DataGridView.Columns(currentcolA)
+        For Each tag As String In tags
+            Dim header As String = tag
+            If Not DataGridView.Columns.Contains(tag) Then
+                Dim newcolindex As Integer = DataGridView.Columns.Add(tag, header)
+                col = DataGridView.Columns(newcolindex)
 
-                If ColIsDynPropOrPosition(bdefName) Then
+                If ColIsDynPropOrPosition(tag) Then
                     ' Headers of dynamic-property and position columns drop the first two
                     ' characters of the column name; constant columns drop the first one. The Name
                     ' keeps the full string, which LoadAttributeZeroRowValues matches against
                     ' TagFull.
-                    propname = propname.Substring(2)
-                    col.HeaderText = propname
+                    header = header.Substring(2)
+                    col.HeaderText = header
 
 
                     col.DefaultCellStyle = style_dynamicProperty
-                    Dim Bdefpath = allBdefPaths(colindex)
-                    If Bdefpath <> ResourceStrings.Blank() Then col.HeaderText &= Environment.NewLine & Bdefpath
+                    Dim prompt = prompts(colindex)
+                    If prompt <> ResourceStrings.Blank() Then col.HeaderText &= Environment.NewLine & prompt
 
-                ElseIf ColIsConst(bdefName) Then
+                ElseIf ColIsConst(tag) Then
                     'is const, set to locked and readonly
                     col.ReadOnly = True
                     col.Width = DataGridView.Columns(2).Width
-                    col.HeaderText = propname.Substring(1)
+                    col.HeaderText = header.Substring(1)
                     col.DefaultCellStyle = cellstyleLocked
                 Else
                     col.ReadOnly = False
 
-                    Dim Bdefpath = allBdefPaths(colindex)
-                    If Bdefpath <> ResourceStrings.Blank() Then
-                        col.HeaderText &= Environment.NewLine & ResourceStrings.LocationPrefix() & Bdefpath
+                    Dim prompt = prompts(colindex)
+                    If prompt <> ResourceStrings.Blank() Then
+                        col.HeaderText &= Environment.NewLine & ResourceStrings.LocationPrefix() & prompt
                     End If
                     ' For example, if column 2 is 100 px wide, an editable attribute column starts
                     ' at 150 px.
@@ -950,7 +950,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
 
         dwgRow.Cells(Layout.Index).Value = br.layout
         If Not br.layout.Contains(ResourceStrings.ModelSpace()) Then
-            dwgRow.Cells(2).ToolTipText = ResourceStrings.LayoutTooltip() & br.layout
+            dwgRow.Cells(Layout.Index).ToolTipText = ResourceStrings.LayoutTooltip() & br.layout
         End If
 
         dwgRow.Cells(FormatColumn1.Index).Style = cellstyleLocked
@@ -1037,7 +1037,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
         Dim rows As List(Of DataGridViewRow) = SelectedRows(Nothing)
         For Each row As DataGridViewRow In rows
             If row.Index > 0 Then
-                Dim dwgPath As String = row.Cells(1).Tag.ToString
+                Dim dwgPath As String = row.Cells(ColIDs.Path).Tag.ToString
                 If Not dwgPaths.Contains(dwgPath) Then dwgPaths.Add(dwgPath)
             End If
         Next
@@ -1063,7 +1063,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
         CurrentColWidths()
         If DwgData.DwgDataCollection.Count = 0 Then Return True
 
-        Dim changeSearchedOnlyItem_is_Done_in_datagridcell As Boolean = True
+        Dim visibleonly As Boolean = True
 
         Dim rowHidden As Boolean = False
         For Each row As DataGridViewRow In Me.DataGridView.Rows
@@ -1091,9 +1091,9 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
                 Return False
             End If
             ' The user's choice in the dialog (Yes or not) is passed to LoadFromSpreadSheet.
-            changeSearchedOnlyItem_is_Done_in_datagridcell = frmConfirm.DialogResult = System.Windows.Forms.DialogResult.Yes
+            visibleonly = frmConfirm.DialogResult = System.Windows.Forms.DialogResult.Yes
         End If
-        Call DwgData.LoadFromSpreadSheet(Me, changeSearchedOnlyItem_is_Done_in_datagridcell)
+        Call DwgData.LoadFromSpreadSheet(Me, visibleonly)
 
         Dim failedToLoad As String = ResourceStrings.Blank()
 
@@ -1177,7 +1177,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
     Public Function FindRow(ByVal dwgPath As String, ByVal bref As acDb.BlockReference) As DataGridViewRow
         For Each r As DataGridViewRow In Me.DataGridView.Rows
             If r.Index > 0 Then
-                If r.Cells(ResourceStrings.FormatColumnName()).Value.ToString = bref.Handle.ToString AndAlso r.Cells(1).Tag.ToString = dwgPath Then
+                If r.Cells(ResourceStrings.FormatColumnName()).Value.ToString = bref.Handle.ToString AndAlso r.Cells(ColIDs.Path).Tag.ToString = dwgPath Then
                     Return r
                 End If
             End If
@@ -1186,7 +1186,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
     End Function
 
     Public Sub GetBrefOnRow(selectedrow As DataGridViewRow, ByRef dwgPath As String, ByRef Handle As String)
-        dwgPath = selectedrow.Cells(1).Tag.ToString
+        dwgPath = selectedrow.Cells(ColIDs.Path).Tag.ToString
         Handle = selectedrow.Cells(ResourceStrings.FormatColumnName()).Value.ToString
     End Sub
 
@@ -1269,15 +1269,13 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
     End Sub
 
     Private Function CloneRow(row As DataGridViewRow, insertAt As Integer) As DataGridViewRow
-        Dim newRow As DataGridViewRow = Nothing
         Dim br As BrefData = GetBrefDataOnRow(row)
         If br Is Nothing Then
             RaiseEvent Log(ResourceStrings.NoBrefDataOnRow(), False)
             Return Nothing
         End If
         Dim clonedBr As BrefData = br.CloneRef()
-        newRow = LoadAttributeZeroRowValues(clonedBr, insertAt)
-        Return newRow
+        Return LoadAttributeZeroRowValues(clonedBr, insertAt)
     End Function
 
     Public Sub UpdateEditOptions(PositionVisible As Boolean, DynPropsVisible As Boolean, Optional NoNeedUpdateCells As Boolean = True)
@@ -1337,8 +1335,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
             format = format.Replace(ResourceStrings.DecimalMarkerFrom(), ResourceStrings.DecimalMarkerTo())
             Return Value.ToString(format)
         End If
-        Dim imperialPrecision As Integer = 16
-        imperialPrecision = PrecisionToImperialPrecision(Precision)
+        Dim imperialPrecision As Integer = PrecisionToImperialPrecision(Precision)
         Return Toolbox.Commons4.LengthToArchitecture(Value, True, True, imperialPrecision, True, False)
     End Function
 
@@ -1452,7 +1449,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
         End Try
     End Sub
 
-    Private Sub dgvolor_CellEndEdit(sender As Object, e As DataGridViewCellEventArgs)
+    Private Sub dgv_CellEndEdit(sender As Object, e As DataGridViewCellEventArgs)
         Dim cell As DataGridViewCell = Me.DataGridView.Rows(e.RowIndex).Cells(e.ColumnIndex)
         Dim ad As AttData = Nothing
         Dim adDouble As AttData_Ex_Double = Nothing
@@ -1501,7 +1498,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
         Return True
     End Function
 
-    Private Sub dgvolor_CellBeginEdit(sender As Object, e As DataGridViewCellCancelEventArgs)
+    Private Sub dgv_CellBeginEdit(sender As Object, e As DataGridViewCellCancelEventArgs)
         Dim cell As DataGridViewCell = Me.DataGridView.Rows(e.RowIndex).Cells(e.ColumnIndex)
         Dim special As String = Nothing
         Dim ad As AttData = Nothing
@@ -1594,7 +1591,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
         RemoveIndividual(dwgPath, False)
         ' Only the selected objects of the current drawing are loaded. Load is then called with
         ' append set, so the other drawings stay in the grid.
-        Dim dd As DwgData = DwgData.LoadDrawing(dwgPath, New String() {ResourceStrings.WildcardAll()}, False, True, False, ssBrefs.GetObjectIds(), Nothing)
+        DwgData.LoadDrawing(dwgPath, New String() {ResourceStrings.WildcardAll()}, False, True, False, ssBrefs.GetObjectIds(), Nothing)
         Load(ResourceStrings.WildcardAll(), New List(Of String) From {dwgPath}, True, False, False, True, False, False)
     End Sub
 
@@ -1709,10 +1706,10 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
 
     Private Sub LoadImportedBrefs(brefs As List(Of BrefData))
         EndUndoList()
-        Dim allBdefNames As List(Of String) = Nothing
-        Dim allBdefPaths As List(Of String) = Nothing
-        DwgData.GetColumnNames(allBdefNames, allBdefPaths, brefs)
-        FilterNAColumns(allBdefNames, allBdefPaths)
+        Dim tags As List(Of String) = Nothing
+        Dim prompts As List(Of String) = Nothing
+        DwgData.GetColumnNames(tags, prompts, brefs)
+        AddNewColumns(tags, prompts)
         ApplySavedColWidths(False)
         For Each br As BrefData In brefs
             LoadAttributeZeroRowValues(br, -1)
