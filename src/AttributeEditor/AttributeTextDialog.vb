@@ -15,10 +15,8 @@ Class AttributeTextDialog
         Me.att = att
 
         ' The code is shown as it is, so that OK gives back its fields and format codes.
-        Dim displayedDescription As String = textString
-
         ' Shows the text with the H() string replaced by g(); GetText does not reverse this.
-        RichTextBox1.Text = displayedDescription.Replace(ResourceStrings.H(), ResourceStrings.g())
+        RichTextBox1.Text = textString.Replace(ResourceStrings.H(), ResourceStrings.g())
 
         ' Height snaps to a size limit: 280 for single-line, 430 for multiline.
         If Not att.isMultilines Then
@@ -42,8 +40,7 @@ Class AttributeTextDialog
             Label1.Text = ResourceStrings.BK()
         End If
 
-        Dim DiaRes As DialogResult = MyBase.ShowDialog(callingForm)
-        Return DiaRes
+        Return MyBase.ShowDialog(callingForm)
     End Function
     Public ReadOnly Property GetText() As String
         Get
