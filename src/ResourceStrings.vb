@@ -66,16 +66,16 @@ Public Class ResourceStrings
     End Function
 
     ' Fixed columns
-    Public Shared Function FormatColumnName() As String
+    Public Shared Function HandleColumnName() As String
         Return "Handle"
     End Function
-    Public Shared Function FormatColumnHeader() As String
+    Public Shared Function HandleColumnHeader() As String
         Return "Handle"
     End Function
-    Public Shared Function BlockNameColumnName() As String
+    Public Shared Function DrawingColumnName() As String
         Return "Drawing"
     End Function
-    Public Shared Function BlockNameColumnHeader() As String
+    Public Shared Function DrawingColumnHeader() As String
         Return "Drawing"
     End Function
     Public Shared Function LayoutColumnName() As String
@@ -85,7 +85,7 @@ Public Class ResourceStrings
         Return "Layout"
     End Function
     Public Shared Function EffectiveNameColumn() As String
-        Return BrimeBex.cs_DwgData.handle
+        Return BrimeBex.cs_DwgData.blockNameColumn
     End Function
 
     ' Column kinds

@@ -641,7 +641,6 @@ Partial Public Class DwgData
             Return
         End If
 
-        Dim dwg_savedbefore As Database = HostApplicationServices.WorkingDatabase
         Try
             'We are closing after use. We shouldn't be using other dwg
             'db after close.
@@ -1322,7 +1321,7 @@ Partial Public Class DwgData
     ''' replaced, not appended to.
     ''' </summary>
     Private Shared Sub InitColumnNames(ByRef tags As List(Of String), ByRef prompts As List(Of String))
-        tags = New List(Of String) From {cs_DwgData.handle}
+        tags = New List(Of String) From {cs_DwgData.blockNameColumn}
         prompts = New List(Of String) From {cs_DwgData.defaultBlock}
     End Sub
 

@@ -6,7 +6,7 @@ Namespace BrimeBex
 Public Class cs_DwgData
     Public Const defaultBlock As String = ""
     Public Const defaultBlock_char As String = "*"
-    Public Const handle As String = "Block Name"
+    Public Const blockNameColumn As String = "Block Name"
     Public Const zoomextend As String = "_.ZOOM _E "
 
     Public Const scanning As String = "Scanning block: "

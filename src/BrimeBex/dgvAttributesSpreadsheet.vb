@@ -19,8 +19,8 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
     Public cmdCancel As Button
     Public lbFilterStatus As Label
 
-    Private FormatColumn1 As DataGridViewTextBoxColumn
-    Private AttType As DataGridViewTextBoxColumn
+    Private HandleColumn As DataGridViewTextBoxColumn
+    Private DrawingColumn As DataGridViewTextBoxColumn
     Private Layout As DataGridViewTextBoxColumn
     Public style_cellhasformatorfield As DataGridViewCellStyle
     Public style_dynamicProperty As DataGridViewCellStyle
@@ -122,8 +122,8 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
         cmdCancel = cancel
         If cmdCancel IsNot Nothing Then AddHandler cmdCancel.Click, AddressOf cmdCancel_click
 
-        FormatColumn1 = New DataGridViewTextBoxColumn()
-        AttType = New DataGridViewTextBoxColumn()
+        HandleColumn = New DataGridViewTextBoxColumn()
+        DrawingColumn = New DataGridViewTextBoxColumn()
         Layout = New DataGridViewTextBoxColumn()
 
         'Add the columns to our datagridview..
@@ -133,7 +133,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
         DataGridView.ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.AutoSize
         ' These three columns are always columns 0 to 2. Clear removes everything from index 3
         ' onward.
-        DataGridView.Columns.AddRange(New DataGridViewColumn() {FormatColumn1, AttType, Layout})
+        DataGridView.Columns.AddRange(New DataGridViewColumn() {HandleColumn, DrawingColumn, Layout})
         DataGridView.RowHeadersVisible = True
         DataGridView.RowHeadersWidth = 20
         DataGridView.RowHeadersWidthSizeMode = DataGridViewRowHeadersWidthSizeMode.DisableResizing
@@ -144,14 +144,14 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
 
         'label all the columns
 
-        FormatColumn1.Name = ResourceStrings.FormatColumnName()
-        FormatColumn1.ReadOnly = True
-        FormatColumn1.Visible = False
-        FormatColumn1.HeaderText = ResourceStrings.FormatColumnHeader()
+        HandleColumn.Name = ResourceStrings.HandleColumnName()
+        HandleColumn.ReadOnly = True
+        HandleColumn.Visible = False
+        HandleColumn.HeaderText = ResourceStrings.HandleColumnHeader()
 
-        AttType.Name = ResourceStrings.BlockNameColumnName()
-        AttType.ReadOnly = True
-        AttType.HeaderText = ResourceStrings.BlockNameColumnHeader()
+        DrawingColumn.Name = ResourceStrings.DrawingColumnName()
+        DrawingColumn.ReadOnly = True
+        DrawingColumn.HeaderText = ResourceStrings.DrawingColumnHeader()
 
         Layout.Name = ResourceStrings.LayoutColumnName()
         Layout.ReadOnly = True
@@ -204,8 +204,8 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
         ' The fixed columns, the block name column and columns with no values are removed from the
         ' show/hide list, so users cannot toggle them there.
         For Each key In columns.Keys
-            If key Is Me.FormatColumn1 OrElse
-                key Is Me.AttType OrElse
+            If key Is Me.HandleColumn OrElse
+                key Is Me.DrawingColumn OrElse
                 key Is Me.Layout OrElse key.Name = ResourceStrings.EffectiveNameColumn() Then
                 colsToRemove.Add(key)
             End If
@@ -245,7 +245,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
         If filteredColumnIDs Is Nothing OrElse filteredColumnIDs.Count = 0 Then Return
 
         For Each col As DataGridViewColumn In Me.DataGridView.Columns
-            If col Is FormatColumn1 Then
+            If col Is HandleColumn Then
                 col.Visible = False
                 Continue For
             ElseIf Not col.Visible Then
@@ -611,7 +611,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
 
         Dim currentcolwidth As String = ResourceStrings.Blank()
         For Each col As DataGridViewColumn In Me.DataGridView.Columns
-            If col Is FormatColumn1 Then Continue For
+            If col Is HandleColumn Then Continue For
             Dim colwidth As Integer = col.Width
             ' Columns hidden by the user are saved with a negative width so ApplySavedColWidths
             ' restores them hidden. Columns hidden by FilterNAColumns are listed in
@@ -904,8 +904,8 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
         Return rowsadded
     End Function
     Public Sub GetRowProperties(row As DataGridViewRow, ByRef DwgName As String, ByRef DwgPath As String)
-        DwgName = row.Cells(AttType.Index).Value.ToString
-        DwgPath = row.Cells(AttType.Index).Tag.ToString
+        DwgName = row.Cells(DrawingColumn.Index).Value.ToString
+        DwgPath = row.Cells(DrawingColumn.Index).Tag.ToString
     End Sub
 
     Private Function LoadAttributeZeroRowValues(ByVal br As BrefData, Optional ByVal addAt As Integer = -1) As DataGridViewRow
@@ -939,22 +939,22 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
             ' A cloned row shows prefix_for_clonedBrefData plus the source handle, and the Tag
             ' holds the clone. UnhighlightCloneRows and FindRow both depend on this prefix:
             ' FindRow never matches a prefixed value.
-            dwgRow.Cells(FormatColumn1.Index).Value = prefix_for_clonedBrefData & br.GetSource().handle.ToString
-            dwgRow.Cells(FormatColumn1.Index).Tag = br 'Used to determine which rows have cloned brefdata
+            dwgRow.Cells(HandleColumn.Index).Value = prefix_for_clonedBrefData & br.GetSource().handle.ToString
+            dwgRow.Cells(HandleColumn.Index).Tag = br 'Used to determine which rows have cloned brefdata
         Else
-            dwgRow.Cells(FormatColumn1.Index).Value = br.handle.ToString
+            dwgRow.Cells(HandleColumn.Index).Value = br.handle.ToString
         End If
 
-        dwgRow.Cells(AttType.Index).Value = System.IO.Path.GetFileNameWithoutExtension(dwgpath)
-        dwgRow.Cells(AttType.Index).Tag = dwgpath
+        dwgRow.Cells(DrawingColumn.Index).Value = System.IO.Path.GetFileNameWithoutExtension(dwgpath)
+        dwgRow.Cells(DrawingColumn.Index).Tag = dwgpath
 
         dwgRow.Cells(Layout.Index).Value = br.layout
         If Not br.layout.Contains(ResourceStrings.ModelSpace()) Then
             dwgRow.Cells(Layout.Index).ToolTipText = ResourceStrings.LayoutTooltip() & br.layout
         End If
 
-        dwgRow.Cells(FormatColumn1.Index).Style = cellstyleLocked
-        dwgRow.Cells(AttType.Index).Style = cellstyleLocked
+        dwgRow.Cells(HandleColumn.Index).Style = cellstyleLocked
+        dwgRow.Cells(DrawingColumn.Index).Style = cellstyleLocked
         dwgRow.Cells(Layout.Index).Style = cellstyleLocked
         colindex = 0
         For Each col As DataGridViewColumn In Me.DataGridView.Columns
@@ -1177,7 +1177,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
     Public Function FindRow(ByVal dwgPath As String, ByVal bref As acDb.BlockReference) As DataGridViewRow
         For Each r As DataGridViewRow In Me.DataGridView.Rows
             If r.Index > 0 Then
-                If r.Cells(ResourceStrings.FormatColumnName()).Value.ToString = bref.Handle.ToString AndAlso r.Cells(ColIDs.Path).Tag.ToString = dwgPath Then
+                If r.Cells(ResourceStrings.HandleColumnName()).Value.ToString = bref.Handle.ToString AndAlso r.Cells(ColIDs.Path).Tag.ToString = dwgPath Then
                     Return r
                 End If
             End If
@@ -1187,7 +1187,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
 
     Public Sub GetBrefOnRow(selectedrow As DataGridViewRow, ByRef dwgPath As String, ByRef Handle As String)
         dwgPath = selectedrow.Cells(ColIDs.Path).Tag.ToString
-        Handle = selectedrow.Cells(ResourceStrings.FormatColumnName()).Value.ToString
+        Handle = selectedrow.Cells(ResourceStrings.HandleColumnName()).Value.ToString
     End Sub
 
     Public Function GetBrefDataOnRow(selectedrow As DataGridViewRow) As BrefData
@@ -1240,7 +1240,7 @@ Public Class dgvAttributesSpreadsheet : Inherits datagridSpreadsheet
             If row.Visible AndAlso row IsNot filterrow Then
                 Dim br As BrefData = GetBrefDataOnRow(row)
                 If br IsNot Nothing AndAlso Not br.HasSource() Then
-                    Dim cell As DataGridViewCell = row.Cells(FormatColumn1.Index)
+                    Dim cell As DataGridViewCell = row.Cells(HandleColumn.Index)
                     ' A row whose BrefData no longer reports a source but still shows the clone
                     ' prefix is switched back to the plain handle and unhighlighted.
                     If cell.Value.ToString().StartsWith(prefix_for_clonedBrefData) Then
