@@ -297,11 +297,6 @@ Partial Public Class Database
             Return blocks.Id
         End Get
     End Property
-    Public ReadOnly Property LayerTableId As ObjectId
-        Get
-            Return layers.Id
-        End Get
-    End Property
     Public Function GetObjectId(createIfNotFound As Boolean, objHandle As Handle, identifier As Integer) As ObjectId
         Dim o As DBObject = Nothing
         If objects.TryGetValue(objHandle.Value, o) Then Return o.ObjectId
@@ -426,8 +421,6 @@ End Class
 
 Public Class ObjectIdCollection
     Inherits List(Of ObjectId)
-    Public Sub New()
-    End Sub
     Public Sub New(ids As ObjectId())
         MyBase.New(ids)
     End Sub
